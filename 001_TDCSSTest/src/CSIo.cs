@@ -195,7 +195,7 @@ namespace TDCSSTest
                     if(rc>0) {
                         e("Message Definition Name = '%s'\n",s5);
                         if(sf==0x115) {
-                            nn = TDS._MDMssgNext(Md, 0, msg, "VB", 0, bc);
+                            nn = TDS._MDMssgNext(Md, 0, msg, "VB", 0, ref bc);
                             if(nn>=0) {
                                 e("VB          [%2d]=0x",nn);
                                 for(i=0; i<nn; i++) e("%02x ",bc[i]);
@@ -209,20 +209,20 @@ namespace TDCSSTest
                             if(nn>=0) {
                                 e("SOFTREV     [%2d]='%s'\n", nn, s6);
                             }
-                            nn = TDS._MDMssgNext(Md, 0, msg, "VI4", 0, sec);
+                            nn = TDS._MDMssgNext(Md, 0, msg, "VI4", 0, ref sec);
                             if(nn>=0) {
                                 e("VI4         [%2d]=", nn);
                                 for(i=0; i<nn; i++) e("%d ",sec[i]);
                                 printf("\n");
                             }
-                            nn = TDS._MDMssgNext(Md, 0, msg, "VF4", 0, flc);
+                            nn = TDS._MDMssgNext(Md, 0, msg, "VF4", 0, ref flc);
                             if(nn>=0) {
                                 e("VF4         [%2d]=", nn);
                                 for(i=0; i<nn; i++) e("%le ", (double)flc[i]);
                                 printf("\n");
                             }
                         } else if(sf==0x116) {
-                            nn = TDS._MDMssgNext(Md, 0, msg, "VT", 0, bc);
+                            nn = TDS._MDMssgNext(Md, 0, msg, "VT", 0, ref bc);
                             if(nn>=0) {
                                 e("VT          [%2d]=0x",nn);
                                 for(i=0; i<nn; i++) e("%02x ",bc[i]);
@@ -232,25 +232,25 @@ namespace TDCSSTest
                             if(nn>=0) {
                                 e("COMMENT     [%2d]='%s'\n", nn, s6);
                             }
-                            nn = TDS._MDMssgNext(Md, 0, msg, "AU8", 0, ulc);
+                            nn = TDS._MDMssgNext(Md, 0, msg, "AU8", 0, ref ulc);
                             if(nn>=0) {
                                 e("AU8         [%2d]=", nn);
                                 for(i=0; i<nn; i++) e("%llu ",ulc[i]);
                                 printf("\n");
                             }
-                            nn = TDS._MDMssgNext(Md, 0, msg, "VF8", 0, dlc);
+                            nn = TDS._MDMssgNext(Md, 0, msg, "VF8", 0, ref dlc);
                             if(nn>=0) {
                                 e("VF8         [%2d]=", nn);
                                 for(i=0; i<nn; i++) e("%le ", dlc[i]);
                                 printf("\n");
                             }
                         } else if(sf==0x231) {
-                            if(TDS._MDMssgNext(Md, 0, msg, "NOI1", 0, sec)>0) {
+                            if(TDS._MDMssgNext(Md, 0, msg, "NOI1", 0, ref sec)>0) {
                                 e("NOI1        [%2d]\n",nn = sec[0]);
                                 for(i=0; i<nn; i++) {
                                     sprintf(bout, "NOI2:%d", i + 1);
                                     s4 = Encoding.ASCII.GetString(bout);
-                                    if(TDS._MDMssgNext(Md, 0, msg, s4, 0, sec)>0) {
+                                    if(TDS._MDMssgNext(Md, 0, msg, s4, 0, ref sec)>0) {
                                         e("%-12s[%2d]\n",s4,v=sec[0]);
                                         for(m=0; m<v; m++) {
                                             sprintf(bout, "WAFERID:%d:%d", i + 1, m + 1);
@@ -264,7 +264,7 @@ namespace TDCSSTest
                                 }
                             }
                         } else if(sf==0x60b) {
-                            nn = TDS._MDMssgNext(Md, 0, msg, "DATAID", 0, sic);
+                            nn = TDS._MDMssgNext(Md, 0, msg, "DATAID", 0, ref sic);
                             if(nn>=0) {
                                 e("DATAIDB     [%2d]=", nn);
                                 for(i=0; i<nn; i++) e("%hu ",sic[i]);
@@ -341,8 +341,8 @@ namespace TDCSSTest
             int   wh=0;
             int   data_len=0;
             if(HeaderBO!=0) wh = 0x2000;
-            if(FuncType==0) rc=TDS._CommSend(Fd,wh,-1,sf,0,data,data_len,lbuff);
-            else            rc=TDS._UDrvSend(Fd,wh,-1,sf,0,data,data_len,lbuff);
+            if(FuncType==0) rc=TDS._CommSend(Fd,wh,-1,sf,0,data,data_len,ref lbuff);
+            else            rc=TDS._UDrvSend(Fd,wh,-1,sf,0,data,data_len,ref lbuff);
             DispData(2,lbuff,-1,sf,(uint)rc,data,data_len,rc);
             return(rc);
         }
@@ -356,19 +356,19 @@ namespace TDCSSTest
             int    wh = 0;
             int    data_len;
             if((MssgUseFile&128)==0) {
-                mh=TDS._MssgInit(0, data, 256, Fd);
-                TDS._MssgBuild(mh, 0, data, 0, 0, m);
-                data_len=TDS._MssgEnd(mh, 0, data);
+                mh=TDS._MssgInit(0, ref data, 256, Fd);
+                TDS._MssgBuild(mh, 0, ref data, 0, 0, m);
+                data_len=TDS._MssgEnd(mh, 0, ref data);
             } else {
-                TDS._MDMssgInit(Md, 0, data, 256, "S1F2_H");
-                data_len=TDS._MDMssgEnd(Md, 0, data);
+                TDS._MDMssgInit(Md, 0, ref data, 256, "S1F2_H");
+                data_len=TDS._MDMssgEnd(Md, 0, ref data);
             }
             if(data_len < 0) {
                 rc = data_len;
             } else {
                 if(HeaderBO!=0) wh = 0x2000;
-                if(FuncType==0) rc=TDS._CommSend(Fd,wh,did,sf,xid,data,data_len,lbuff);
-                else            rc=TDS._UDrvSend(Fd,wh,did,sf,xid,data,data_len,lbuff);
+                if(FuncType==0) rc=TDS._CommSend(Fd,wh,did,sf,xid,data,data_len,ref lbuff);
+                else            rc=TDS._UDrvSend(Fd,wh,did,sf,xid,data,data_len,ref lbuff);
             }
             DispData(2,lbuff,did,sf,(uint)rc,data,data_len,rc);
             return(rc);
@@ -383,21 +383,21 @@ namespace TDCSSTest
             int    wh = 0;
             int    data_len;
             if((MssgUseFile&128)==0) {
-                mh=TDS._MssgInit(0, data, 256, Fd);
-                TDS._MssgBuild(mh, 0, data, 0, 2,        m);
-                TDS._MssgBuild(mh, 0, data, 16, 6,       "EQUIP1");
-                TDS._MssgBuild(mh, 0, data, 16, 6,       "01.000");
-                data_len=TDS._MssgEnd(mh, 0, data);
+                mh=TDS._MssgInit(0, ref data, 256, Fd);
+                TDS._MssgBuild(mh, 0, ref data, 0, 2,        m);
+                TDS._MssgBuild(mh, 0, ref data, 16, 6,       "EQUIP1");
+                TDS._MssgBuild(mh, 0, ref data, 16, 6,       "01.000");
+                data_len=TDS._MssgEnd(mh, 0, ref data);
             } else {
-                TDS._MDMssgInit(Md, 0, data, 256, "S1F2_E");
-                data_len=TDS._MDMssgEnd(Md, 0, data);
+                TDS._MDMssgInit(Md, 0, ref data, 256, "S1F2_E");
+                data_len=TDS._MDMssgEnd(Md, 0, ref data);
             }
             if(data_len < 0) {
                 rc = data_len;
             } else {
                 if(HeaderBO!=0) wh = 0x2000;
-                if(FuncType==0) rc=TDS._CommSend(Fd,wh,did,sf,xid,data,data_len,lbuff);
-                else            rc=TDS._UDrvSend(Fd,wh,did,sf,xid,data,data_len,lbuff);
+                if(FuncType==0) rc=TDS._CommSend(Fd,wh,did,sf,xid,data,data_len,ref lbuff);
+                else            rc=TDS._UDrvSend(Fd,wh,did,sf,xid,data,data_len,ref lbuff);
             }
             DispData(2,lbuff,did,sf,(uint)rc,data,data_len,rc);
             return(rc);
@@ -446,43 +446,43 @@ namespace TDCSSTest
                 h[i]  = 0;
                 Buffer.BlockCopy(h,0,w,0,300);
                 s3 = Encoding.ASCII.GetString(h);
-                mh=TDS._MssgInit(0, data, 1024*1024, Fd);
-                TDS._MssgBuild(mh, 0, data, 0,  5,       f);
-                TDS._MssgBuild(mh, 0, data, 0,  2,       f);
-                TDS._MssgBuild(mh, 0, data, 8,  2,       f);
-                TDS._MssgBuild(mh, 0, data, 9,  2,      f1);
-                TDS._MssgBuild(mh, 0, data, 0,  3,       f);
-                TDS._MssgBuild(mh, 0, data, 16, 6,       s);
-                TDS._MssgBuild(mh, 0, data, 17, 0,      s1);
-                TDS._MssgBuild(mh, 0, data, 18, 0,      s2);
-                TDS._MssgBuild(mh, 0, data, 0,  9,       f);
-                TDS._MssgBuild(mh, 0, data, 25, 2,       d);
-                TDS._MssgBuild(mh, 0, data, 26, 2,      d1);
-                TDS._MssgBuild(mh, 0, data, 28, 2,      d2);
-                TDS._MssgBuild(mh, 0, data, 24, 2,      d3);
-                TDS._MssgBuild(mh, 0, data, 41, 2,      d4);
-                TDS._MssgBuild(mh, 0, data, 42, 2,      d5);
-                TDS._MssgBuild(mh, 0, data, 44, 2,      d6);
-                TDS._MssgBuild(mh, 0, data, 40, 2,      d7);
-                TDS._MssgBuild(mh, 0, data, 40, 8,      d8);
-                TDS._MssgBuild(mh, 0, data, 0,  2,       f);
-                TDS._MssgBuild(mh, 0, data, 36, 2,      d9);
-                TDS._MssgBuild(mh, 0, data, 32, 2,     d10);
-                TDS._MssgBuild(mh, 0, data, 0,  3,       f);
-                TDS._MssgBuild(mh, 0, data, 16, 300,     s3);
-                TDS._MssgBuild(mh, 0, data, 8,  300,      h);
-                TDS._MssgBuild(mh, 0, data, 42, 150,      w);
-                data_len=TDS._MssgEnd(mh, 0, data);
+                mh=TDS._MssgInit(0, ref data, 1024*1024, Fd);
+                TDS._MssgBuild(mh, 0, ref data, 0,  5,       f);
+                TDS._MssgBuild(mh, 0, ref data, 0,  2,       f);
+                TDS._MssgBuild(mh, 0, ref data, 8,  2,       f);
+                TDS._MssgBuild(mh, 0, ref data, 9,  2,      f1);
+                TDS._MssgBuild(mh, 0, ref data, 0,  3,       f);
+                TDS._MssgBuild(mh, 0, ref data, 16, 6,       s);
+                TDS._MssgBuild(mh, 0, ref data, 17, 0,      s1);
+                TDS._MssgBuild(mh, 0, ref data, 18, 0,      s2);
+                TDS._MssgBuild(mh, 0, ref data, 0,  9,       f);
+                TDS._MssgBuild(mh, 0, ref data, 25, 2,       d);
+                TDS._MssgBuild(mh, 0, ref data, 26, 2,      d1);
+                TDS._MssgBuild(mh, 0, ref data, 28, 2,      d2);
+                TDS._MssgBuild(mh, 0, ref data, 24, 2,      d3);
+                TDS._MssgBuild(mh, 0, ref data, 41, 2,      d4);
+                TDS._MssgBuild(mh, 0, ref data, 42, 2,      d5);
+                TDS._MssgBuild(mh, 0, ref data, 44, 2,      d6);
+                TDS._MssgBuild(mh, 0, ref data, 40, 2,      d7);
+                TDS._MssgBuild(mh, 0, ref data, 40, 8,      d8);
+                TDS._MssgBuild(mh, 0, ref data, 0,  2,       f);
+                TDS._MssgBuild(mh, 0, ref data, 36, 2,      d9);
+                TDS._MssgBuild(mh, 0, ref data, 32, 2,     d10);
+                TDS._MssgBuild(mh, 0, ref data, 0,  3,       f);
+                TDS._MssgBuild(mh, 0, ref data, 16, 300,     s3);
+                TDS._MssgBuild(mh, 0, ref data, 8,  300,      h);
+                TDS._MssgBuild(mh, 0, ref data, 42, 150,      w);
+                data_len=TDS._MssgEnd(mh, 0, ref data);
             } else {
-                TDS._MDMssgInit(Md, 0, data, 1024*1024, "S1F21_HE");
-                data_len=TDS._MDMssgEnd(Md, 0, data);
+                TDS._MDMssgInit(Md, 0, ref data, 1024*1024, "S1F21_HE");
+                data_len=TDS._MDMssgEnd(Md, 0, ref data);
             }
             if(data_len < 0) {
                 rc = data_len;
             } else {
                 if(HeaderBO!=0) wh = 0x2000;
-                if(FuncType==0) rc=TDS._CommSend(Fd,wh,-1,sf,0,data,data_len,lbuff);
-                else            rc=TDS._UDrvSend(Fd,wh,-1,sf,0,data,data_len,lbuff);
+                if(FuncType==0) rc=TDS._CommSend(Fd,wh,-1,sf,0,data,data_len,ref lbuff);
+                else            rc=TDS._UDrvSend(Fd,wh,-1,sf,0,data,data_len,ref lbuff);
             }
             DispData(2,lbuff,-1,sf,(uint)rc,data,data_len,rc);
             return(rc);
@@ -517,40 +517,40 @@ namespace TDCSSTest
             int    data_len;
 
             if((MssgUseFile&128)==0) {
-                mh=TDS._MssgInit(0, data, 1024*1024, Fd);
-                TDS._MssgBuild(mh, 0, data, 0,  4,       f);
-                TDS._MssgBuild(mh, 0, data, 0,  2,       f);
-                TDS._MssgBuild(mh, 0, data, 8,  2,       f);
-                TDS._MssgBuild(mh, 0, data, 9,  2,      f1);
-                TDS._MssgBuild(mh, 0, data, 0,  3,       f);
-                TDS._MssgBuild(mh, 0, data, 16, 6,       s);
-                TDS._MssgBuild(mh, 0, data, 17, 0,      s1);
-                TDS._MssgBuild(mh, 0, data, 18, 0,      s2);
-                TDS._MssgBuild(mh, 0, data, 0,  9,       f);
-                TDS._MssgBuild(mh, 0, data, 25, 2,       d);
-                TDS._MssgBuild(mh, 0, data, 26, 2,      d1);
-                TDS._MssgBuild(mh, 0, data, 28, 2,      d2);
-                TDS._MssgBuild(mh, 0, data, 24, 2,      d3);
-                TDS._MssgBuild(mh, 0, data, 41, 2,      d4);
-                TDS._MssgBuild(mh, 0, data, 42, 2,      d5);
-                TDS._MssgBuild(mh, 0, data, 44, 2,      d6);
-                TDS._MssgBuild(mh, 0, data, 40, 2,      d7);
-                TDS._MssgBuild(mh, 0, data, 40, 8,      d8);
-                TDS._MssgBuild(mh, 0, data, 0,  2,       f);
-                TDS._MssgBuild(mh, 0, data, 36, 2,      d9);
-                TDS._MssgBuild(mh, 0, data, 32, 2,     d10);
-                data_len=TDS._MssgEnd(mh, 0, data);
+                mh=TDS._MssgInit(0, ref data, 1024*1024, Fd);
+                TDS._MssgBuild(mh, 0, ref data, 0,  4,       f);
+                TDS._MssgBuild(mh, 0, ref data, 0,  2,       f);
+                TDS._MssgBuild(mh, 0, ref data, 8,  2,       f);
+                TDS._MssgBuild(mh, 0, ref data, 9,  2,      f1);
+                TDS._MssgBuild(mh, 0, ref data, 0,  3,       f);
+                TDS._MssgBuild(mh, 0, ref data, 16, 6,       s);
+                TDS._MssgBuild(mh, 0, ref data, 17, 0,      s1);
+                TDS._MssgBuild(mh, 0, ref data, 18, 0,      s2);
+                TDS._MssgBuild(mh, 0, ref data, 0,  9,       f);
+                TDS._MssgBuild(mh, 0, ref data, 25, 2,       d);
+                TDS._MssgBuild(mh, 0, ref data, 26, 2,      d1);
+                TDS._MssgBuild(mh, 0, ref data, 28, 2,      d2);
+                TDS._MssgBuild(mh, 0, ref data, 24, 2,      d3);
+                TDS._MssgBuild(mh, 0, ref data, 41, 2,      d4);
+                TDS._MssgBuild(mh, 0, ref data, 42, 2,      d5);
+                TDS._MssgBuild(mh, 0, ref data, 44, 2,      d6);
+                TDS._MssgBuild(mh, 0, ref data, 40, 2,      d7);
+                TDS._MssgBuild(mh, 0, ref data, 40, 8,      d8);
+                TDS._MssgBuild(mh, 0, ref data, 0,  2,       f);
+                TDS._MssgBuild(mh, 0, ref data, 36, 2,      d9);
+                TDS._MssgBuild(mh, 0, ref data, 32, 2,     d10);
+                data_len=TDS._MssgEnd(mh, 0, ref data);
 
             } else {
-                TDS._MDMssgInit(Md, 0, data, 1024*1024, "S1F22_HE");
-                data_len=TDS._MDMssgEnd(Md, 0, data);
+                TDS._MDMssgInit(Md, 0, ref data, 1024*1024, "S1F22_HE");
+                data_len=TDS._MDMssgEnd(Md, 0, ref data);
             }
             if(data_len < 0) {
                 rc = data_len;
             } else {
                 if(HeaderBO!=0) wh = 0x2000;
-                if(FuncType==0) rc=TDS._CommSend(Fd,wh,did,sf,xid,data,data_len,lbuff);
-                else            rc=TDS._UDrvSend(Fd,wh,did,sf,xid,data,data_len,lbuff);
+                if(FuncType==0) rc=TDS._CommSend(Fd,wh,did,sf,xid,data,data_len,ref lbuff);
+                else            rc=TDS._UDrvSend(Fd,wh,did,sf,xid,data,data_len,ref lbuff);
             }
             DispData(2,lbuff,did,sf,(uint)rc,data,data_len,rc);
             return(rc);
@@ -573,48 +573,48 @@ namespace TDCSSTest
             int sf = 0x8231;
             int data_len;
             if((MssgUseFile&128)==0) {
-                mh=TDS._MssgInit(0, b, 1024*1024, Fd);
-                TDS._MssgBuild(mh, 0, b,  0,   3, m);
+                mh=TDS._MssgInit(0, ref b, 1024*1024, Fd);
+                TDS._MssgBuild(mh, 0, ref b,  0,   3, m);
                 m[0] = 0x00;
-                TDS._MssgBuild(mh, 0, b,  8,   1, m);
-                TDS._MssgBuild(mh, 0, b, 16,   0, "LOAD");
-                TDS._MssgBuild(mh, 0, b,  0,   4, m);
+                TDS._MssgBuild(mh, 0, ref b,  8,   1, m);
+                TDS._MssgBuild(mh, 0, ref b, 16,   0, "LOAD");
+                TDS._MssgBuild(mh, 0, ref b,  0,   4, m);
                 m[0] = 0x01;
-                TDS._MssgBuild(mh, 0, b,  8,   1, m);
+                TDS._MssgBuild(mh, 0, ref b,  8,   1, m);
                 m[0] = 0x00;
-                TDS._MssgBuild(mh, 0, b,  8,   1, m);
-                TDS._MssgBuild(mh, 0, b, 16,  20, s);
-                TDS._MssgBuild(mh, 0, b,  0,   x, m);
+                TDS._MssgBuild(mh, 0, ref b,  8,   1, m);
+                TDS._MssgBuild(mh, 0, ref b, 16,  20, s);
+                TDS._MssgBuild(mh, 0, ref b,  0,   x, m);
                 for(i=0;i<x;i++) {
-                    TDS._MssgBuild(mh, 0, b,  0,  y,   m);
+                    TDS._MssgBuild(mh, 0, ref b,  0,  y,   m);
                     for(j=0;j<y;j++) {
-                        TDS._MssgBuild(mh, 0, b,  0,   2, m);
+                        TDS._MssgBuild(mh, 0, ref b,  0,   2, m);
                         s = string.Format("WAFER({0,0:d4}-{1,0:d1}-{2,0:d2})", cnt249, i+ 1, i+ 2);
-                        TDS._MssgBuild(mh, 0, b, 16,  20, s);
+                        TDS._MssgBuild(mh, 0, ref b, 16,  20, s);
                         s = string.Format("PPID ({0,0:d4}-{1,0:d1}-{2,0:d2})", cnt249, i+ 1, i+ 2);
-                        TDS._MssgBuild(mh, 0, b, 16,  16, s);
+                        TDS._MssgBuild(mh, 0, ref b, 16,  16, s);
                     }
                 }
-                data_len=TDS._MssgEnd(mh, 0, b);
+                data_len=TDS._MssgEnd(mh, 0, ref b);
             } else {
-                TDS._MDMssgInit(Md, 0, b, 1024*1024, "S2F49_H");
-                TDS._MDMssgBuild(Md, 0, b, "LOTID", 0, s);
+                TDS._MDMssgInit(Md, 0, ref b, 1024*1024, "S2F49_H");
+                TDS._MDMssgBuild(Md, 0, ref b, "LOTID", 0, s);
                 adic[0] = x;
-                TDS._MDMssgBuild(Md, 0, b, "NOI1", 1, adic);
+                TDS._MDMssgBuild(Md, 0, ref b, "NOI1", 1, adic);
                 for(i=0;i<x;i++) {
                     s = string.Format("NOI2:{0,0:d1}", i+1);
                     adic[0] = y;
-                    TDS._MDMssgBuild(Md, 0, b, s, 1, adic);
+                    TDS._MDMssgBuild(Md, 0, ref b, s, 1, adic);
                     for(j=0;j<y;j++) {
                         s = string.Format("WAFERID:{0,0:d1}:{1,0:d1}", i+1, j+1);
-                        s1 = string.Format("WAFERID[{0,0:d4}-{1,0:d1}-{1,0:d2}]", cnt249, i+1, j+1);
-                        TDS._MDMssgBuild(Md, 0, b, s, 0, s1);
+                        s1 = string.Format("WAFERID[{0,0:d4}-{1,0:d1}-{2,0:d2}]", cnt249, i+1, j+1);
+                        TDS._MDMssgBuild(Md, 0, ref b, s, 0, s1);
                         s = string.Format("PPID:{0,0:d1}:{1,0:d1}", i+1, j+1);
-                        s1 = string.Format("PPID [{0,0:d4}-{1,0:d1}-{1,0:d2}]", cnt249, i+1, j+1);
-                        TDS._MDMssgBuild(Md, 0, b, s, 0, s1);
+                        s1 = string.Format("PPID [{0,0:d4}-{1,0:d1}-{2,0:d2}]", cnt249, i+1, j+1);
+                        TDS._MDMssgBuild(Md, 0, ref b, s, 0, s1);
                     }
                 }
-                data_len=TDS._MDMssgEnd(Md, 0, b);
+                data_len=TDS._MDMssgEnd(Md, 0, ref b);
             }
             int ec;
             if(data_len < 0) {
@@ -625,9 +625,9 @@ namespace TDCSSTest
                 else
                     ec = 0x0000;
                 if(FuncType==0)
-                    rc=TDS._CommSend(Fd,ec,-1,sf,0,b,data_len,lb);
+                    rc=TDS._CommSend(Fd,ec,-1,sf,0,b,data_len,ref lb);
                 else
-                    rc=TDS._UDrvSend(Fd,ec,-1,sf,0,b,data_len,lb);
+                    rc=TDS._UDrvSend(Fd,ec,-1,sf,0,b,data_len,ref lb);
             }
             
             DispData(2,lb,-1,sf,(uint)rc,b,data_len,rc);
@@ -645,18 +645,18 @@ namespace TDCSSTest
             cnt250++;
             s = string.Format("LOTID ({0,0:d4})", cnt250);
             if((MssgUseFile&128)==0) {
-                mh=TDS._MssgInit(0, b, 256, Fd);
-                TDS._MssgBuild(mh, 0, b,  0,   2, m);
+                mh=TDS._MssgInit(0, ref b, 256, Fd);
+                TDS._MssgBuild(mh, 0, ref b,  0,   2, m);
                 m[0] = 0x00;
-                TDS._MssgBuild(mh, 0, b,  8,   1, m);
-                TDS._MssgBuild(mh, 0, b,  0,   2, m);
-                TDS._MssgBuild(mh, 0, b, 16,  16, "PPID");
-                TDS._MssgBuild(mh, 0, b, 16,  20, s);
-                data_len=TDS._MssgEnd(mh, 0, b);
+                TDS._MssgBuild(mh, 0, ref b,  8,   1, m);
+                TDS._MssgBuild(mh, 0, ref b,  0,   2, m);
+                TDS._MssgBuild(mh, 0, ref b, 16,  16, "PPID");
+                TDS._MssgBuild(mh, 0, ref b, 16,  20, s);
+                data_len=TDS._MssgEnd(mh, 0, ref b);
             } else {
-                TDS._MDMssgInit(Md, 0, b, 256, "S2F50_E");
-                TDS._MDMssgBuild(Md, 0, b, "LOTID", 0, s);
-                data_len=TDS._MDMssgEnd(Md, 0, b);
+                TDS._MDMssgInit(Md, 0, ref b, 256, "S2F50_E");
+                TDS._MDMssgBuild(Md, 0, ref b, "LOTID", 0, s);
+                data_len=TDS._MDMssgEnd(Md, 0, ref b);
             }
             int ec;
             if(data_len < 0) {
@@ -667,9 +667,9 @@ namespace TDCSSTest
                 else
                     ec = 0x0000;
                 if(FuncType==0)
-                    rc=TDS._CommSend(Fd,ec,did,sf,xid,b,data_len,lb);
+                    rc=TDS._CommSend(Fd,ec,did,sf,xid,b,data_len,ref lb);
                 else
-                    rc=TDS._UDrvSend(Fd,ec,did,sf,xid,b,data_len,lb);
+                    rc=TDS._UDrvSend(Fd,ec,did,sf,xid,b,data_len,ref lb);
             }
 
             DispData(2,lb,did,sf,(uint)rc,b,data_len,rc);
@@ -686,29 +686,29 @@ namespace TDCSSTest
             int    data_len;
             if((++cnt611)==65536) cnt611 = 0;
             if((MssgUseFile&128)==0) {
-                mh=TDS._MssgInit(0, b, 256, Fd);
-                TDS._MssgBuild(mh, 0, b,  0,   3, arr);
+                mh=TDS._MssgInit(0, ref b, 256, Fd);
+                TDS._MssgBuild(mh, 0, ref b,  0,   3, arr);
                 arr[0] = (ushort)cnt611;
-                TDS._MssgBuild(mh, 0, b,  42,  1, arr);
+                TDS._MssgBuild(mh, 0, ref b,  42,  1, arr);
                 arr[0] = 8;
-                TDS._MssgBuild(mh, 0, b,  42,  1, arr);
-                TDS._MssgBuild(mh, 0, b,  0,   3, arr);
-                TDS._MssgBuild(mh, 0, b, 16,  16, "DATA1");
-                TDS._MssgBuild(mh, 0, b, 16,  16, "DATA2");
-                TDS._MssgBuild(mh, 0, b, 16,  14, "YYYYMMDDhhmmss");
-                data_len=TDS._MssgEnd(mh, 0, b);
+                TDS._MssgBuild(mh, 0, ref b,  42,  1, arr);
+                TDS._MssgBuild(mh, 0, ref b,  0,   3, arr);
+                TDS._MssgBuild(mh, 0, ref b, 16,  16, "DATA1");
+                TDS._MssgBuild(mh, 0, ref b, 16,  16, "DATA2");
+                TDS._MssgBuild(mh, 0, ref b, 16,  14, "YYYYMMDDhhmmss");
+                data_len=TDS._MssgEnd(mh, 0, ref b);
             } else {
-                TDS._MDMssgInit(Md, 0, b, 256, "S6F11_E0");
+                TDS._MDMssgInit(Md, 0, ref b, 256, "S6F11_E0");
                 arr[0] = (ushort)cnt611;
-                TDS._MDMssgBuild(Md, 0, b, "DATAID", 1, arr);
-                data_len=TDS._MDMssgEnd(Md, 0, b);
+                TDS._MDMssgBuild(Md, 0, ref b, "DATAID", 1, arr);
+                data_len=TDS._MDMssgEnd(Md, 0, ref b);
             }
             if(data_len < 0) {
                 rc = data_len;
             } else {
                 if(HeaderBO!=0) wh = 0x2000;
-                if(FuncType==0) rc=TDS._CommSend(Fd,wh,-1,sf,0,b,data_len,lb);
-                else            rc=TDS._UDrvSend(Fd,wh,-1,sf,0,b,data_len,lb);
+                if(FuncType==0) rc=TDS._CommSend(Fd,wh,-1,sf,0,b,data_len,ref lb);
+                else            rc=TDS._UDrvSend(Fd,wh,-1,sf,0,b,data_len,ref lb);
             }
             DispData(2,lb,-1,sf,(uint)rc,b,data_len,rc);
             return(rc);
@@ -723,20 +723,20 @@ namespace TDCSSTest
             int    wh = 0;
             int    data_len;
             if((MssgUseFile&128)==0) {
-                mh=TDS._MssgInit(0, b, 256, Fd);
+                mh=TDS._MssgInit(0, ref b, 256, Fd);
                 arr[0] = 0;
-                TDS._MssgBuild(mh, 0, b,  8,   1, arr);
-                data_len=TDS._MssgEnd(mh, 0, b);
+                TDS._MssgBuild(mh, 0, ref b,  8,   1, arr);
+                data_len=TDS._MssgEnd(mh, 0, ref b);
             } else {
-                TDS._MDMssgInit(Md, 0, b, 256, "S6F12_H");
-                data_len=TDS._MDMssgEnd(Md, 0, b);
+                TDS._MDMssgInit(Md, 0, ref b, 256, "S6F12_H");
+                data_len=TDS._MDMssgEnd(Md, 0, ref b);
             }
             if(data_len < 0) {
                 rc = data_len;
             } else {
                 if(HeaderBO!=0) wh = 0x2000;
-                if(FuncType==0) rc=TDS._CommSend(Fd,wh,did,sf,xid,b,data_len,lb);
-                else            rc=TDS._UDrvSend(Fd,wh,did,sf,xid,b,data_len,lb);
+                if(FuncType==0) rc=TDS._CommSend(Fd,wh,did,sf,xid,b,data_len,ref lb);
+                else            rc=TDS._UDrvSend(Fd,wh,did,sf,xid,b,data_len,ref lb);
             }
             DispData(2,lb,did,sf,(uint)rc,b,data_len,rc);
             return(rc);
@@ -762,13 +762,13 @@ namespace TDCSSTest
                     else if(xsf==34315            ) SendS6F12(did1, xid);
                 } else if((xsf&0x8000)!=0) {
                     data = xmsg;
-                    rc=TDS._MDMssgAutoRes(Md,0,xhd,data,rtn,1024*1024,out s1,out s2,out dsf1);
+                    rc=TDS._MDMssgAutoRes(Md,0,xhd,ref data,rtn,1024*1024,out s1,out s2,out dsf1);
                     if(rc>=0) {
                         e("RECV %s ..  Auto respond %s [S%dF%d]\n", s1, s2, dsf1/256, dsf1&0xff);
                         wh = 0;
                         if(HeaderBO!=0) wh = 0x2000;
-                        if(FuncType==0) rtn=TDS._CommSend(Fd, wh, did1, dsf1, xid, data, rc, rb);
-                        else            rtn=TDS._UDrvSend(Fd, wh, did1, dsf1, xid, data, rc, rb);
+                        if(FuncType==0) rtn=TDS._CommSend(Fd, wh, did1, dsf1, xid, data, rc, ref rb);
+                        else            rtn=TDS._UDrvSend(Fd, wh, did1, dsf1, xid, data, rc, ref rb);
                         DispData(2, rb, did1, dsf1, xid, data, rc, rtn);
                     } else {
                         if(rc!=-930 && rc!=-931) {
@@ -791,9 +791,9 @@ namespace TDCSSTest
                 int did,wh=0; int xsf;
                 if(HeaderBO!=0) wh = 0x2000;
                 if(FuncType==0) {
-                    rc=TDS._CommRecv(Fd,wh,out did,out xsf,out xid,lr,1024*1024,lb);
+                    rc=TDS._CommRecv(Fd,wh,out did,out xsf,out xid,ref lr,1024*1024,ref lb);
                 } else {
-                    rc=TDS._UDrvRecv(Fd,wh,out did,out xsf,out xid,lr,1024*1024,lb);
+                    rc=TDS._UDrvRecv(Fd,wh,out did,out xsf,out xid,ref lr,1024*1024,ref lb);
                 }
                 if(rc==-(E_NODATA)) {  // No receive data
                     Thread.Sleep(100);    
@@ -911,8 +911,8 @@ namespace TDCSSTest
                 /* Wait until connection is selected */
                     for(;;) {
                         if(SyncStatus==0 && UseRecvThrd==0) {
-                            if(FuncType==0) TDS._CommRecv(Fd,0,out r,out dsf,out xid,wb,1024*1024,wh);
-                            else            TDS._UDrvRecv(Fd,0,out r,out dsf,out xid,wb,1024*1024,wh);
+                            if(FuncType==0) TDS._CommRecv(Fd,0,out r,out dsf,out xid,ref wb,1024*1024,ref wh);
+                            else            TDS._UDrvRecv(Fd,0,out r,out dsf,out xid,ref wb,1024*1024,ref wh);
                         }
                         if(FuncType==0) rc=TDS._CommStatus(Fd,0);
                         else            rc=TDS._UDrvStatus(Fd,0);
@@ -929,8 +929,8 @@ namespace TDCSSTest
                     
                     if((req=Convert.ToInt32(System.Console.ReadLine()))==0) break;
                     if(req==1) {
-                        if(FuncType==0) rc=TDS._CommRecv(Fd,r1, out r,out dsf,out xid,wb,1024*1024,wh);
-                        else            rc=TDS._UDrvRecv(Fd,r1, out r,out dsf,out xid,wb,1024*1024,wh);
+                        if(FuncType==0) rc=TDS._CommRecv(Fd,r1, out r,out dsf,out xid,ref wb,1024*1024,ref wh);
+                        else            rc=TDS._UDrvRecv(Fd,r1, out r,out dsf,out xid,ref wb,1024*1024,ref wh);
                         if(HeaderBO!=0) {
                             if(FuncType==0) TDS._CommHeaderBO(Fd,0,wh); 
                             else            TDS._UDrvHeaderBO(Fd,0,wh); 
@@ -1047,17 +1047,17 @@ namespace TDCSSTest
                 }
 
                 if(SECS_MODE!=0 && FuncType==0) {
-                    rc=TDS._CommSend(Fd,256,0,0,0,wb,0,wh);
+                    rc=TDS._CommSend(Fd,256,0,0,0,wb,0,ref wh);
                     if(rc<0) goto exit;
                     printf("(E) Connected\n");
             /* Send select.req(SType=1) */
-                    rc=TDS._CommSend(Fd,512,0,0,0,wb,0,wh);
+                    rc=TDS._CommSend(Fd,512,0,0,0,wb,0,ref wh);
                     if(rc<0) goto exit;
                     printf("(E) Select request\n");
                     for(;;) {
                         if(SyncStatus==0 && UseRecvThrd==0) {
-                            if(FuncType==0) TDS._CommRecv(Fd,0,out r,out dsf,out xid,wb,1024*1024,wh);
-                            else            TDS._UDrvRecv(Fd,0,out r,out dsf,out xid,wb,1024*1024,wh);
+                            if(FuncType==0) TDS._CommRecv(Fd,0,out r,out dsf,out xid,ref wb,1024*1024,ref wh);
+                            else            TDS._UDrvRecv(Fd,0,out r,out dsf,out xid,ref wb,1024*1024,ref wh);
                         }
                         if(FuncType==0) rc=TDS._CommStatus(Fd,0);
                         else            rc=TDS._UDrvStatus(Fd,0);
@@ -1073,8 +1073,8 @@ namespace TDCSSTest
                     else               printf("Req (0:Exit 2:Send 3:Continuous 4:Statistic Report) : ");
                     if((req=Convert.ToInt32(System.Console.ReadLine()))==0) break;
                     if(req==1) {
-                        if(FuncType==0) rc=TDS._CommRecv(Fd,r1,out r,out dsf,out xid,wb,1024*1024,wh);
-                        else            rc=TDS._UDrvRecv(Fd,r1,out r,out dsf,out xid,wb,1024*1024,wh);
+                        if(FuncType==0) rc=TDS._CommRecv(Fd,r1,out r,out dsf,out xid,ref wb,1024*1024,ref wh);
+                        else            rc=TDS._UDrvRecv(Fd,r1,out r,out dsf,out xid,ref wb,1024*1024,ref wh);
                         if(HeaderBO!=0) {
                             if(FuncType==0) TDS._CommHeaderBO(Fd,0,wh); 
                             else            TDS._UDrvHeaderBO(Fd,0,wh); 
@@ -1156,11 +1156,11 @@ namespace TDCSSTest
                     }
                 }
                 if(SECS_MODE!=0) {
-                    if(FuncType==0) rc=TDS._TDSCommStatus(Fd, 0);
-                    else            rc=TDS._TDSUDrvStatus(Fd, 0);
+                    if(FuncType==0) rc=TDS._CommStatus(Fd, 0);
+                    else            rc=TDS._UDrvStatus(Fd, 0);
                     if(rc==3) {
-                        if(FuncType==0) rc=TDS._CommSend(Fd, 0x0900, 0, 0, 0, wb, 0, wh);
-                        else            rc=TDS._UDrvSend(Fd, 0x0900, 0, 0, 0, wb, 0, wh);
+                        if(FuncType==0) rc=TDS._CommSend(Fd, 0x0900, 0, 0, 0, wb, 0, ref wh);
+                        else            rc=TDS._UDrvSend(Fd, 0x0900, 0, 0, 0, wb, 0, ref wh);
                         if(rc<0) goto exit;
                         printf("(E) Separated\n");
                     }

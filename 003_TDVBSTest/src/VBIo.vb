@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-Module VBIo
+Module VBIoProgram
 
 #Region " DECLARE "
     Private Const PARAMFILE As String = "Sample.ini"

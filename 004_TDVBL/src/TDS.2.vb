@@ -3,7 +3,11 @@
 ''' declaration, adding only Shift_JIS conversion, fixed-size result buffers and return-code
 ''' handling.
 ''' </summary>
-Public Class TDS
+Partial Public Class TDS
+
+    Shared Sub New()
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+    End Sub
 
     ''' <summary>
     ''' Text parameters are declared Byte() rather than String, so the runtime does no string
@@ -96,7 +100,7 @@ Public Class TDS
     Declare Function __TDSMDMssgNextULong Lib "TDS.dll" Alias "_TDSMDMssgNextC" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As ULong()) As Integer
     Declare Function __TDSMDMssgNextFloat Lib "TDS.dll" Alias "_TDSMDMssgNextC" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Single()) As Integer
     Declare Function __TDSMDMssgNextDouble Lib "TDS.dll" Alias "_TDSMDMssgNextC" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Double()) As Integer
-    Declare Function __TDSMDMssgNextL Lib "TDS.dll" Alias "_TDSMDMssgNextLC" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByVal snop As Integer, ByVal str As Byte(), ByVal xlen As Integer) As Integer
+    Declare Function __TDSMDMssgNextL Lib "TDS.dll" Alias "_TDSMDMssgNextLC" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByRef snop As Integer, ByVal str As Byte(), ByVal xlen As Integer) As Integer
     Declare Function __TDSMDMssgAutoRes Lib "TDS.dll" Alias "_TDSMDMssgAutoResC" (ByVal md As Integer, ByVal mode As Integer, ByVal rhd As Byte(), ByVal msg As Byte(), ByVal rlen As Integer, ByVal xlen As Integer, ByVal rname As Byte(), ByVal sname As Byte(), ByRef sfcd As Integer) As Integer
     Declare Function __TDSUDrvOpen Lib "TDS.dll" Alias "_TDSUDrvOpenC" (ByVal mode As Integer, ByVal ini As Byte(), ByVal sect As Byte(), ByVal mask As Integer) As Integer
     Declare Function __TDSUDrvClose Lib "TDS.dll" Alias "_TDSUDrvCloseC" (ByVal fd As Integer, ByVal mode As Integer) As Integer
@@ -117,24 +121,7 @@ Public Class TDS
         ' previous values.
         System.Text.Encoding.GetEncoding("Shift_JIS").GetBytes(str, 0, str.Length, bt, 0)
     End Sub
-    Private Function GetBytes(ByVal str As String) As Byte()
-        Dim bt() As Byte, sz As Integer
 
-        ' The buffer is sized from GetByteCount, not from str.Length. Length counts characters,
-        ' and each double-byte character takes two bytes in Shift_JIS.
-        sz = System.Text.Encoding.GetEncoding("Shift_JIS").GetByteCount(str)
-        ' ReDim takes an upper bound, so the array gets sz + 1 bytes and the last one stays zero
-        ' as the terminator the driver reads. For example, text of two double-byte characters
-        ' gives sz = 4, a 5-byte array and bt(4) = 0. An empty string gives a single zero byte.
-        ReDim bt(sz)
-        System.Text.Encoding.GetEncoding("Shift_JIS").GetBytes(str, 0, str.Length, bt, 0)
-        GetBytes = bt
-    End Function
-
-    Private Function GetString(ByVal bt As Byte()) As String
-        ' Same as GetString(bt, 0): decodes from the start up to the first zero byte.
-        GetString = GetString(bt, 0)
-    End Function
 
     Private Function GetString(ByVal bt As Byte(), ByVal off As Integer) As String
         Dim sz As Integer, str As String
@@ -144,9 +131,6 @@ Public Class TDS
         GetString = str
     End Function
 
-    Private Function strlen(ByVal str As Byte()) As Integer
-        strlen = strlen(str, 0)
-    End Function
 
     Private Function strlen(ByVal str As Byte(), ByVal off As Integer) As Integer
         Dim i As Integer
@@ -159,19 +143,6 @@ Public Class TDS
         Return i - off
     End Function
 
-    Private Sub strcpy(ByVal d As Byte(), ByVal s As Byte())
-        Dim i As Integer
-        i = 0
-        While (True)
-            ' The terminator is copied before the loop stops, so d needs at least strlen(s) + 1
-            ' bytes.
-            d(i) = s(i)
-            If (d(i) = 0) Then
-                Exit While
-            End If
-            i = i + 1
-        End While
-    End Sub
 
 
     '
@@ -191,32 +162,6 @@ Public Class TDS
         tcomp = GetString(inf, 128)
         scomp = GetString(inf, 160)
         Return rtn
-    End Function
-    Public Function _TDSCommOpen(ByVal mode As Integer, ByVal ini As String, ByVal sect As String) As Integer
-        ' Only the three-argument open entry is used, so the callback and trace arguments of the
-        ' longer declaration are never passed from this wrapper.
-        Return __TDSCommOpen0(mode, GetBytes(ini), GetBytes(sect))
-    End Function
-    Public Function _TDSCommClose(ByVal fd As Integer, ByVal mode As Integer) As Integer
-        Return __TDSCommClose(fd, mode)
-    End Function
-    Public Function _TDSCommRecv(ByVal fd As Integer, ByVal mode As Integer, ByRef devid As Integer, ByRef sf As Integer, ByRef xid As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal hd As Byte()) As Integer
-        Return __TDSCommRecv(fd, mode, devid, sf, xid, msg, len, hd)
-    End Function
-    Public Function _TDSCommSend(ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer, ByVal sf As Integer, ByVal xid As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal hd As Byte()) As Integer
-        Return __TDSCommSend(fd, mode, devid, sf, xid, msg, len, hd)
-    End Function
-    Public Function _TDSCommSendError(ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer, ByVal sf As Integer, ByVal rhd As Byte()) As Integer
-        ' shd and sdt are always sent as 0; callers cannot set them through this wrapper.
-        Return __TDSCommSendError(fd, mode, devid, sf, rhd, 0, 0)
-    End Function
-    Public Function _TDSCommUserComment(ByVal fd As Integer, ByVal mode As Integer, ByVal comm As String) As Integer
-        Dim f(1) As Byte
-        f(0) = 0
-        Return __TDSCommSendComment(fd, mode, GetBytes(comm), f, 0)
-    End Function
-    Public Function _TDSCommStatus(ByVal fd As Integer, ByVal mode As Integer) As Integer
-        Return __TDSCommStatus(fd, mode)
     End Function
     Public Function _TDSCommSelectStatus(ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer) As Integer
         Return __TDSCommSelectStatus(fd, mode, devid)
@@ -253,49 +198,17 @@ Public Class TDS
     '
     ' FUNCTION MESSAGE
     '-------------------------------------------------------------------------------
-    Public Function _TDSMssgInit(ByVal mode As Integer, ByVal msg As Byte(), ByVal xlen As Integer, ByVal fds As Integer) As Integer
-        Return __TDSMssgInit(mode, msg, xlen, fds)
-    End Function
-    Public Function _TDSMssgEnd(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte()) As Integer
-        Return __TDSMssgEnd(md, mode, msg)
-    End Function
-    Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As String) As Integer
-        ' nop is passed as given and is not derived from the string. The encoded byte count can
-        ' exceed item.Length; for example, 2 double-byte characters give 4 bytes.
-        Return __TDSMssgBuildStr(md, mode, smsg, form, nop, GetBytes(item))
-    End Function
     Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As SByte()) As Integer
         Return __TDSMssgBuildSByte(md, mode, smsg, form, nop, item)
-    End Function
-    Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Byte()) As Integer
-        Return __TDSMssgBuildByte(md, mode, smsg, form, nop, item)
-    End Function
-    Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Short()) As Integer
-        Return __TDSMssgBuildShort(md, mode, smsg, form, nop, item)
     End Function
     Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As UShort()) As Integer
         Return __TDSMssgBuildUShort(md, mode, smsg, form, nop, item)
     End Function
-    Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Integer()) As Integer
-        Return __TDSMssgBuildInt(md, mode, smsg, form, nop, item)
-    End Function
     Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As UInteger()) As Integer
         Return __TDSMssgBuildUInt(md, mode, smsg, form, nop, item)
     End Function
-    Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Long()) As Integer
-        Return __TDSMssgBuildLong(md, mode, smsg, form, nop, item)
-    End Function
     Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As ULong()) As Integer
         Return __TDSMssgBuildULong(md, mode, smsg, form, nop, item)
-    End Function
-    Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Single()) As Integer
-        Return __TDSMssgBuildFloat(md, mode, smsg, form, nop, item)
-    End Function
-    Public Function _TDSMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Double()) As Integer
-        Return __TDSMssgBuildDouble(md, mode, smsg, form, nop, item)
-    End Function
-    Public Function _TDSMssgBuildL(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal str As String) As Integer
-        Return __TDSMssgBuildL(md, mode, smsg, GetBytes(str))
     End Function
     Public Function _TDSMssgFind(ByVal mode As Integer, ByVal msg As Byte(), ByVal xlen As Integer, ByVal fds As Integer, ByVal hd As Byte(), ByRef mname As String) As Integer
         ' name has 65 bytes and starts zeroed, so a name the driver does not write decodes as
@@ -313,9 +226,6 @@ Public Class TDS
         End If
         Return rtn
     End Function
-    Public Function _TDSMssgExit(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte()) As Integer
-        Return __TDSMssgExit(md, mode, msg)
-    End Function
     Public Function _TDSMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByRef sz As Integer, ByRef snop As Integer, ByVal item As Byte(), ByVal xlen As Integer, ByRef sitem As String) As Integer
         Dim rtn As Integer
 
@@ -332,44 +242,10 @@ Public Class TDS
         Return rtn
 
     End Function
-    Public Function _TDSMssgNextL(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByRef snop As Integer, ByRef str As String) As Integer
-        Dim rtn As Integer
-        Dim st(1024) As Byte
-        ' st has 1025 bytes (upper bound 1024), and st.Length, 1025, is passed as the limit. The
-        ' text is decoded for any result of zero or more, and a negative result leaves an empty
-        ' string.
-        rtn = __TDSMssgNextL(md, mode, smsg, sform, snop, st, st.Length)
-        If (rtn >= 0) Then
-            str = GetString(st)
-        Else
-            str = ""
-        End If
-        Return rtn
-    End Function
 
     '
     ' MDM FUNCTION
     '-------------------------------------------------------------------------------
-    Public Function _TDSMDMssgInitialize(ByVal mode As Integer, ByVal fds As Integer, ByVal path As String) As Integer
-        ' path is encoded as Shift_JIS with a trailing zero before it reaches the driver.
-        Return __TDSMDMssgInitialize(mode, fds, GetBytes(path))
-    End Function
-    Public Function _TDSMDMssgTerminate(ByVal md As Integer, ByVal mode As Integer) As Integer
-        Return __TDSMDMssgTerminate(md, mode)
-    End Function
-    Public Function _TDSMDMssgTableDump(ByVal md As Integer, ByVal mode As Integer) As Integer
-        ' fp is always passed as 0. The native result is discarded and this always returns 0.
-        __TDSMDMssgTableDump(md, mode, 0)
-        Return 0
-    End Function
-    Public Function _TDSMDMssgInit(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal xlen As Integer, ByVal mname As String) As Integer
-        ' mname is encoded with a trailing zero; xlen is passed as given and should not exceed
-        ' msg.Length.
-        Return __TDSMDMssgInit(md, mode, msg, xlen, GetBytes(mname))
-    End Function
-    Public Function _TDSMDMssgEnd(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte()) As Integer
-        Return __TDSMDMssgEnd(md, mode, msg)
-    End Function
     Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As String) As Integer
         ' iname and item are each encoded separately with their own trailing zero. nop is passed
         ' unchanged.
@@ -378,59 +254,14 @@ Public Class TDS
     Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As SByte()) As Integer
         Return __TDSMDMssgBuildSByte(md, mode, msg, GetBytes(iname), nop, item)
     End Function
-    Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Byte()) As Integer
-        Return __TDSMDMssgBuildByte(md, mode, msg, GetBytes(iname), nop, item)
-    End Function
-    Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Short()) As Integer
-        Return __TDSMDMssgBuildShort(md, mode, msg, GetBytes(iname), nop, item)
-    End Function
     Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As UShort()) As Integer
         Return __TDSMDMssgBuildUShort(md, mode, msg, GetBytes(iname), nop, item)
-    End Function
-    Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Integer()) As Integer
-        Return __TDSMDMssgBuildInt(md, mode, msg, GetBytes(iname), nop, item)
     End Function
     Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As UInteger()) As Integer
         Return __TDSMDMssgBuildUInt(md, mode, msg, GetBytes(iname), nop, item)
     End Function
-    Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Long()) As Integer
-        Return __TDSMDMssgBuildLong(md, mode, msg, GetBytes(iname), nop, item)
-    End Function
     Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As ULong()) As Integer
         Return __TDSMDMssgBuildULong(md, mode, msg, GetBytes(iname), nop, item)
-    End Function
-    Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Single()) As Integer
-        Return __TDSMDMssgBuildFloat(md, mode, msg, GetBytes(iname), nop, item)
-    End Function
-    Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Double()) As Integer
-        Return __TDSMDMssgBuildDouble(md, mode, msg, GetBytes(iname), nop, item)
-    End Function
-    Public Function _TDSMDMssgFind(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal sf As Integer, ByRef mname As String) As Integer
-        ' name has 65 bytes, starts zeroed, and is decoded only for a positive result.
-        Dim name(64) As Byte, rtn As Integer
-        rtn = __TDSMDMssgFind(md, mode, msg, len, sf, name)
-        If (rtn > 0) Then
-            mname = GetString(name)
-        Else
-            mname = ""
-        End If
-        Return rtn
-    End Function
-    Public Function _TDSMDMssgExit(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte()) As Integer
-        Return __TDSMDMssgExit(md, mode, msg)
-    End Function
-    Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByRef item As String) As Integer
-        Dim rtn As Integer
-        ' i has 1025 bytes, but no length goes to the driver with it. The text is decoded only for
-        ' a positive result; zero or negative gives an empty string.
-        Dim i(1024) As Byte
-        rtn = __TDSMDMssgNextStr(md, mode, smsg, GetBytes(iname), nop, i)
-        If (rtn > 0) Then
-            item = GetString(i)
-        Else
-            item = ""
-        End If
-        Return rtn
     End Function
     Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As SByte()) As Integer
         Return __TDSMDMssgNextByte(md, mode, smsg, GetBytes(iname), nop, item)
@@ -438,87 +269,19 @@ Public Class TDS
     Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Byte()) As Integer
         Return __TDSMDMssgNextUByte(md, mode, smsg, GetBytes(iname), nop, item)
     End Function
-    Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Short()) As Integer
-        Return __TDSMDMssgNextShort(md, mode, smsg, GetBytes(iname), nop, item)
-    End Function
     Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As UShort()) As Integer
         Return __TDSMDMssgNextUShort(md, mode, smsg, GetBytes(iname), nop, item)
-    End Function
-    Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Integer()) As Integer
-        Return __TDSMDMssgNextInt(md, mode, smsg, GetBytes(iname), nop, item)
     End Function
     Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As UInteger()) As Integer
         Return __TDSMDMssgNextUInt(md, mode, smsg, GetBytes(iname), nop, item)
     End Function
-    Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Long()) As Integer
-        Return __TDSMDMssgNextLong(md, mode, smsg, GetBytes(iname), nop, item)
-    End Function
     Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As ULong()) As Integer
         Return __TDSMDMssgNextULong(md, mode, smsg, GetBytes(iname), nop, item)
-    End Function
-    Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Single()) As Integer
-        Return __TDSMDMssgNextFloat(md, mode, smsg, GetBytes(iname), nop, item)
-    End Function
-    Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Double()) As Integer
-        Return __TDSMDMssgNextDouble(md, mode, smsg, GetBytes(iname), nop, item)
-    End Function
-    Public Function _TDSMDMssgNextL(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByRef snop As Integer, ByRef str As String) As Integer
-        Dim rtn As Integer
-        Dim st(1024) As Byte
-        ' Same buffer rule as _TDSMssgNextL: 1025 bytes, with st.Length passed as the limit,
-        ' decoded on a result of zero or more.
-        rtn = __TDSMDMssgNextL(md, mode, smsg, sform, snop, st, st.Length)
-        If (rtn >= 0) Then
-            str = GetString(st)
-        Else
-            str = ""
-        End If
-        Return rtn
-    End Function
-    Public Function _TDSMDMssgAutoRes(ByVal md As Integer, ByVal mode As Integer, ByVal rhd As Byte(), ByVal msg As Byte(), ByVal rlen As Integer, ByVal xlen As Integer, ByRef rname As String, ByRef sname As String, ByRef sf As Integer) As Integer
-        ' name1 and name2 hold 65 bytes each. Both names are decoded when the result is zero or
-        ' more and cleared otherwise; sf returns the driver's value by reference.
-        Dim name1(64) As Byte, name2(64) As Byte, rtn As Integer
-        rtn = __TDSMDMssgAutoRes(md, mode, rhd, msg, rlen, xlen, name1, name2, sf)
-        If (rtn >= 0) Then
-            rname = GetString(name1)
-            sname = GetString(name2)
-        Else
-            rname = ""
-            sname = ""
-        End If
-        Return rtn
     End Function
 
     '
     ' INDIVIDUAL DRIVER
     '-------------------------------------------------------------------------------
-    Public Function _TDSUDrvOpen(ByVal mode As Integer, ByVal ini As String, ByVal sect As String, ByVal mask As Integer) As Integer
-        ' mask is passed through unchanged; ini and sect are encoded with a trailing zero.
-        Return __TDSUDrvOpen(mode, GetBytes(ini), GetBytes(sect), mask)
-    End Function
-    Public Function _TDSUDrvClose(ByVal fd As Integer, ByVal mode As Integer) As Integer
-        Return __TDSUDrvClose(fd, mode)
-    End Function
-    Public Function _TDSUDrvRecv(ByVal fd As Integer, ByVal mode As Integer, ByRef devid As Integer, ByRef sf As Integer, ByRef xid As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal hd As Byte()) As Integer
-        Return __TDSUDrvRecv(fd, mode, devid, sf, xid, msg, len, hd)
-    End Function
-    Public Function _TDSUDrvSend(ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer, ByVal sf As Integer, ByVal xid As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal hd As Byte()) As Integer
-        Return __TDSUDrvSend(fd, mode, devid, sf, xid, msg, len, hd)
-    End Function
-    Public Function _TDSUDrvSendError(ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer, ByVal sf As Integer, ByVal rhd As Byte()) As Integer
-        ' shd and sdt are always sent as 0, as in _TDSCommSendError.
-        Return __TDSUDrvSendError(fd, mode, devid, sf, rhd, 0, 0)
-    End Function
-    Public Function _TDSUDrvUserComment(ByVal fd As Integer, ByVal mode As Integer, ByVal comm As String) As Integer
-        ' f has two zero bytes, giving a zero-length file name; the line is sent as 0.
-        Dim f(1) As Byte
-        f(0) = 0
-        Return __TDSUDrvSendComment(fd, mode, GetBytes(comm), f, 0)
-    End Function
-    Public Function _TDSUDrvStatus(ByVal fd As Integer, ByVal mode As Integer) As Integer
-        Return __TDSUDrvStatus(fd, mode)
-    End Function
     Public Function _TDSUDrvSelectStatus(ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer) As Integer
         Return __TDSUDrvSelectStatus(fd, mode, devid)
     End Function

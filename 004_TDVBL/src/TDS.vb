@@ -6,128 +6,9 @@ Imports System.Text
 ''' exception is _TDSMDMssgTableDump. Handles such as fd and md are plain integers, and the caller
 ''' opens and closes them.
 ''' </summary>
-Public Class TDS
-
-  ' TDSCOMM.C
-  Public Declare Function __TDSCommOpen Lib "TDS.dll" Alias "__TDSCommOpen@36" (ByVal mode As Integer, ByVal ini As Byte(), ByVal sect As Byte(), ByVal cbrecv As Integer, ByVal parrecv As Integer, ByVal cbsend As Integer, ByVal parsend As Integer, ByVal fnctrc As Integer, ByVal partrc As Integer) As Integer
-
-  Public Declare Function __TDSCommOpen0 Lib "TDS.dll" Alias "__TDSCommOpen0@12" (ByVal mode As Integer, ByVal ini As Byte(), ByVal sect As Byte()) As Integer
-
-  Public Declare Function __TDSCommClose Lib "TDS.dll" Alias "__TDSCommClose@8" (ByVal fd As Integer, ByVal mode As Integer) As Integer
-
-  Public Declare Function __TDSCommRecv Lib "TDS.dll" Alias "__TDSCommRecv@32" (ByVal fd As Integer, ByVal mode As Integer, ByRef devid As Integer, ByRef sf As Integer, ByRef xid As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal hd As Byte()) As Integer
-
-  Public Declare Function __TDSCommSend Lib "TDS.dll" Alias "__TDSCommSend@32" (ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer, ByVal sf As Integer, ByVal xid As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal hd As Byte()) As Integer
-
-  Public Declare Function __TDSCommSendError Lib "TDS.dll" Alias "__TDSCommSendError@28" (ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer, ByVal sf As Integer, ByVal rhd As Byte(), ByVal shd As Integer, ByVal sdt As Integer) As Integer
-
-  Public Declare Function __TDSCommSendComment Lib "TDS.dll" Alias "__TDSCommSendComment@20" (ByVal fd As Integer, ByVal mode As Integer, ByVal comm As Byte(), ByVal file As Byte(), ByVal line As Integer) As Integer
-
-  Public Declare Function __TDSCommStatus Lib "TDS.dll" Alias "__TDSCommStatus@8" (ByVal fd As Integer, ByVal mode As Integer) As Integer
-
-  ' TDSMSSG.C
-  Public Declare Function __TDSMssgInit Lib "TDS.dll" Alias "__TDSMssgInit@16" (ByVal mode As Integer, ByVal smsg As Byte(), ByVal xlen As Integer, ByVal fds As Integer) As Integer
-
-  Public Declare Function __TDSMssgEnd Lib "TDS.dll" Alias "__TDSMssgEnd@12" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte()) As Integer
-
-  Public Declare Function __TDSMssgBuild Lib "TDS.dll" Alias "__TDSMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Byte()) As Integer
-  ''' <summary>
-  ''' These declarations all bind the one native export __TDSMssgBuild@24 and differ only in the
-  ''' element type of item, so each typed overload of _TDSMssgBuild can pass its own array type. The
-  ''' suffix stays 24 whatever the element type, because the array crosses as a single pointer.
-  ''' </summary>
-  Public Declare Function __TDSMssgBuildStr Lib "TDS.dll" Alias "__TDSMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Byte()) As Integer
-  Public Declare Function __TDSMssgBuildByte Lib "TDS.dll" Alias "__TDSMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Byte()) As Integer
-  Public Declare Function __TDSMssgBuildShort Lib "TDS.dll" Alias "__TDSMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Short()) As Integer
-  Public Declare Function __TDSMssgBuildInt Lib "TDS.dll" Alias "__TDSMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Integer()) As Integer
-  ''' <summary>
-  ''' VB Long is 64-bit, so this form passes 8-byte elements. Integer() passes 4-byte ones and
-  ''' Short() 2-byte ones.
-  ''' </summary>
-  Public Declare Function __TDSMssgBuildLong Lib "TDS.dll" Alias "__TDSMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Long()) As Integer
-  Public Declare Function __TDSMssgBuildFloat Lib "TDS.dll" Alias "__TDSMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Single()) As Integer
-  Public Declare Function __TDSMssgBuildDouble Lib "TDS.dll" Alias "__TDSMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal form As Integer, ByVal nop As Integer, ByVal item As Double()) As Integer
-
-  Public Declare Function __TDSMssgBuildL Lib "TDS.dll" Alias "__TDSMssgBuildL@16" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal str As Byte()) As Integer
-
-  Public Declare Function __TDSMssgFind Lib "TDS.dll" Alias "__TDSMssgFind@24" (ByVal mode As Integer, ByVal smsg As Byte(), ByVal xlen As Integer, ByVal fds As Integer, ByVal hd As Byte(), ByVal mname As Byte()) As Integer
-
-  Public Declare Function __TDSMssgExit Lib "TDS.dll" Alias "__TDSMssgExit@12" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte()) As Integer
-
-  Public Declare Function __TDSMssgNext Lib "TDS.dll" Alias "__TDSMssgNext@32" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByRef sz As Integer, ByRef snop As Integer, ByVal item As Byte(), ByVal xlen As Integer) As Integer
-
-  Public Declare Function __TDSMssgNextL Lib "TDS.dll" Alias "__TDSMssgNextL@28" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByRef snop As Integer, ByVal str As Byte(), ByVal xlen As Integer) As Integer
-
-  ' TDSMDMSSG.C
-  Public Declare Function __TDSMDMssgInitialize Lib "TDS.dll" Alias "__TDSMDMssgInitialize@12" (ByVal mode As Integer, ByVal fds As Integer, ByVal path As Byte()) As Integer
-
-  Public Declare Function __TDSMDMssgTerminate Lib "TDS.dll" Alias "__TDSMDMssgTerminate@8" (ByVal md As Integer, ByVal mode As Integer) As Integer
-
-  Public Declare Function __TDSMDMssgTableDump Lib "TDS.dll" Alias "__TDSMDMssgTableDump@12" (ByVal md As Integer, ByVal mode As Integer, ByVal fp As Integer) As Integer
-
-  Public Declare Function __TDSMDMssgInit Lib "TDS.dll" Alias "__TDSMDMssgInit@20" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal xlen As Integer, ByVal mname As Byte()) As Integer
-
-  Public Declare Function __TDSMDMssgEnd Lib "TDS.dll" Alias "__TDSMDMssgEnd@12" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte()) As Integer
-
-  Public Declare Function __TDSMDMssgBuild Lib "TDS.dll" Alias "__TDSMDMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Byte()) As Integer
-  ''' <summary>
-  ''' As with the format-code builders, every name here resolves to __TDSMDMssgBuild@24, and only
-  ''' the declared type of item changes.
-  ''' </summary>
-  Public Declare Function __TDSMDMssgBuildStr Lib "TDS.dll" Alias "__TDSMDMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Byte()) As Integer
-  Public Declare Function __TDSMDMssgBuildByte Lib "TDS.dll" Alias "__TDSMDMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Byte()) As Integer
-  Public Declare Function __TDSMDMssgBuildShort Lib "TDS.dll" Alias "__TDSMDMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Short()) As Integer
-  Public Declare Function __TDSMDMssgBuildInt Lib "TDS.dll" Alias "__TDSMDMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Integer()) As Integer
-  Public Declare Function __TDSMDMssgBuildLong Lib "TDS.dll" Alias "__TDSMDMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Long()) As Integer
-  Public Declare Function __TDSMDMssgBuildFloat Lib "TDS.dll" Alias "__TDSMDMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Single()) As Integer
-  Public Declare Function __TDSMDMssgBuildDouble Lib "TDS.dll" Alias "__TDSMDMssgBuild@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByVal nop As Integer, ByVal item As Double()) As Integer
-
-  Public Declare Function __TDSMDMssgFind Lib "TDS.dll" Alias "__TDSMDMssgFind@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal sf As Integer, ByVal mname As Byte()) As Integer
-
-  Public Declare Function __TDSMDMssgExit Lib "TDS.dll" Alias "__TDSMDMssgExit@12" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte()) As Integer
-
-  Public Declare Function __TDSMDMssgNext Lib "TDS.dll" Alias "__TDSMDMssgNext@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByRef nop As Integer, ByVal item As Byte()) As Integer
-  ''' <summary>
-  ''' Every typed name here resolves to __TDSMDMssgNext@24, so each overload of _TDSMDMssgNext
-  ''' reaches the same native function with its own array type.
-  ''' </summary>
-  Public Declare Function __TDSMDMssgNextStr Lib "TDS.dll" Alias "__TDSMDMssgNext@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByRef nop As Integer, ByVal item As Byte()) As Integer
-  Public Declare Function __TDSMDMssgNextByte Lib "TDS.dll" Alias "__TDSMDMssgNext@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByRef nop As Integer, ByVal item As Byte()) As Integer
-  Public Declare Function __TDSMDMssgNextShort Lib "TDS.dll" Alias "__TDSMDMssgNext@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByRef nop As Integer, ByVal item As Short()) As Integer
-  Public Declare Function __TDSMDMssgNextInt Lib "TDS.dll" Alias "__TDSMDMssgNext@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByRef nop As Integer, ByVal item As Integer()) As Integer
-  Public Declare Function __TDSMDMssgNextLong Lib "TDS.dll" Alias "__TDSMDMssgNext@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByRef nop As Integer, ByVal item As Long()) As Integer
-  Public Declare Function __TDSMDMssgNextFloat Lib "TDS.dll" Alias "__TDSMDMssgNext@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByRef nop As Integer, ByVal item As Single()) As Integer
-  Public Declare Function __TDSMDMssgNextDouble Lib "TDS.dll" Alias "__TDSMDMssgNext@24" (ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte(), ByVal iname As Byte(), ByRef nop As Integer, ByVal item As Double()) As Integer
-
-  Public Declare Function __TDSMDMssgNextL Lib "TDS.dll" Alias "__TDSMDMssgNextL@28" (ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByRef snop As Integer, ByVal str As Byte(), ByVal xlen As Integer) As Integer
-
-  Public Declare Function __TDSMDMssgAutoRes Lib "TDS.dll" Alias "__TDSMDMssgAutoRes@36" (ByVal md As Integer, ByVal mode As Integer, ByVal rhd As Byte(), ByVal msg As Byte(), ByVal rlen As Integer, ByVal xlen As Integer, _
-                                             ByVal rname As Byte(), ByVal sname As Byte(), ByRef sfcd As Integer) As Integer
-
-  ' TDSUDRV.C
-  Public Declare Function __TDSUDrvOpen Lib "TDS.dll" Alias "__TDSUDrvOpen@16" (ByVal mode As Integer, ByVal ini As Byte(), ByVal sect As Byte(), _
-                                        ByVal mask As Integer) As Integer
-
-  Public Declare Function __TDSUDrvClose Lib "TDS.dll" Alias "__TDSUDrvClose@8" (ByVal fd As Integer, ByVal mode As Integer) As Integer
-
-  Public Declare Function __TDSUDrvRecv Lib "TDS.dll" Alias "__TDSUDrvRecv@32" (ByVal fd As Integer, ByVal mode As Integer, ByRef devid As Integer, ByRef sf As Integer, ByRef xid As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal hd As Byte()) As Integer
-
-  Public Declare Function __TDSUDrvSend Lib "TDS.dll" Alias "__TDSUDrvSend@32" (ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer, ByVal sf As Integer, ByVal xid As Integer, ByVal msg As Byte(), ByVal len As Integer, ByVal hd As Byte()) As Integer
-
-  Public Declare Function __TDSUDrvSendError Lib "TDS.dll" Alias "__TDSUDrvSendError@28" (ByVal fd As Integer, ByVal mode As Integer, ByVal devid As Integer, ByVal sf As Integer, _
-                                                                                ByVal rhd As Byte(), ByVal shd As Integer, ByVal sdt As Integer) As Integer
-
-  Public Declare Function __TDSUDrvSendComment Lib "TDS.dll" Alias "__TDSUDrvSendComment@20" (ByVal fd As Integer, ByVal mode As Integer, ByVal comm As Byte(), ByVal file As Byte(), ByVal line As Integer) As Integer
-
-  Public Declare Function __TDSUDrvStatus Lib "TDS.dll" Alias "__TDSUDrvStatus@8" (ByVal fd As Integer, ByVal mode As Integer) As Integer
+Partial Public Class TDS
 
   ' SET/GET STRING 
-  Private Sub SetBytes(ByRef bt As Byte(), ByVal str As String)
-    ' Writes into the caller's array from index 0 and adds no terminator. The array must already
-    ' have room for every encoded byte, or Encoding.GetBytes throws ArgumentException.
-    Dim ec As Encoding = Encoding.GetEncoding("Shift_JIS")
-    ec.GetBytes(str, 0, str.Length, bt, 0)
-  End Sub
   ''' <summary>
   ''' Converts text to a zero-terminated Shift_JIS byte array for the native calls. A null string
   ''' throws ArgumentNullException. Characters that Shift_JIS cannot represent become '?' under the
@@ -313,22 +194,6 @@ Public Class TDS
     Return ret
   End Function
 
-  Public Function _TDSMssgFind(ByVal mode As Integer, ByVal msg As Byte(), ByVal xlen As Integer, ByVal fds As Integer, ByVal hd As Byte(), _
-    ByRef mname As String) As Integer
-    Dim ret As Integer
-    ' An upper bound of 64 gives 65 bytes: a name of up to 64 bytes plus its terminator. The name
-    ' is decoded only when ret is positive; a zero or negative return leaves mname empty.
-    Dim mname_(64) As Byte
-
-    ret = __TDSMssgFind(mode, msg, xlen, fds, hd, mname_)
-    If ret > 0 Then
-      mname = GetString(mname_)
-    Else
-      mname = ""
-    End If
-
-    Return ret
-  End Function
 
   Public Function _TDSMssgExit(ByVal md As Integer, ByVal mode As Integer, ByVal msg As Byte()) As Integer
     Dim ret As Integer
@@ -336,21 +201,6 @@ Public Class TDS
     Return ret
   End Function
 
-  Public Function _TDSMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByRef sz As Integer, ByRef snop As Integer, ByVal item As Byte(), ByVal xlen As Integer, ByRef sitem As String) As Integer
-    sitem = ""
-    Dim ret As Integer
-
-    ret = __TDSMssgNext(md, mode, smsg, sform, sz, snop, item, xlen)
-    ' sitem is filled only on a zero return with format 16, 17 or 18. It is decoded from item up
-    ' to its first zero byte. Every other case leaves sitem empty, and the data stays only in
-    ' item. For those three formats, item must contain a zero byte.
-    If ret = 0 AndAlso _
-      (sform = 16 Or sform = 17 Or sform = 18) Then
-      sitem = GetString(item)
-    End If
-
-    Return ret
-  End Function
 
   Public Function _TDSMssgNextL(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByRef sform As Integer, ByRef snop As Integer, ByRef str As String) As Integer
     Dim ret As Integer
@@ -406,11 +256,6 @@ Public Class TDS
     Return ret
   End Function
 
-  Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByRef msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As String) As Integer
-    Dim ret As Integer
-    ret = __TDSMDMssgBuildStr(md, mode, msg, GetBytes(iname), nop, GetBytes(item))
-    Return ret
-  End Function
 
   Public Function _TDSMDMssgBuild(ByVal md As Integer, ByVal mode As Integer, ByRef msg As Byte(), ByVal iname As String, ByVal nop As Integer, ByVal item As Byte()) As Integer
     Dim ret As Integer
@@ -489,13 +334,6 @@ Public Class TDS
     Return ret
   End Function
 
-  Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByRef item As Byte()) As Integer
-    Dim ret As Integer
-
-    ' item must be allocated by the caller. The native call fills that array in place.
-    ret = __TDSMDMssgNextByte(md, mode, smsg, GetBytes(iname), nop, item)
-    Return ret
-  End Function
 
   Public Function _TDSMDMssgNext(ByVal md As Integer, ByVal mode As Integer, ByVal smsg As Byte(), ByVal iname As String, ByVal nop As Integer, ByRef item As Short()) As Integer
     Dim ret As Integer

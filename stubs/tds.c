@@ -424,7 +424,7 @@ typedef struct { int sf; uint32_t xid; int dir; double t; } Pend;
 #define NPEND 256
 
 typedef struct {
-	int used, udrv, omode, lsock, sock, handoff, status, stop, running;
+	int used, udrv, omode, lsock, sock, handoff, status, stop, running, held;
 	uint32_t sysb;
 	Cfg c;
 	pthread_t th;
@@ -641,7 +641,7 @@ static void *link_thread(void *arg)
 			UNLOCK();
 			connected(l, s);
 		} else if (l->udrv) {
-			if ((s = dial(l)) < 0) { usleep(200000); continue; }
+			if (l->held || (s = dial(l)) < 0) { usleep(200000); continue; }
 			LOCK();
 			if (l->stop) { UNLOCK(); close(s); break; }
 			UNLOCK();
@@ -737,7 +737,7 @@ static int link_send(int fd, int mode, int devid, int sf, uint32_t xid, const by
 	if (req == 0x0200 || req == 0x0900) { /* select.req, separate.req */
 		byte h[10];
 		control_hd(h, l->c.devid, req >> 8, ++l->sysb);
-		if (req == 0x0900) l->status = 0;
+		if (req == 0x0900) l->status = 0, l->held = 1; /* separated: UDrv connects no more */
 		UNLOCK();
 		if (s < 0) return -999;
 		int r = send_frame(l, s, h, NULL, 0);

@@ -184,9 +184,9 @@ static int parse_line(const char *s, Parsed *p)
 		memset(p->vals, ' ', p->n);
 		if (*s == '\'') {
 			s++;
-			int avail = (int)strlen(s), k = p->n < avail ? p->n : avail;
-			if (k == avail && k > 0 && s[k - 1] == '\'') k--; /* a line cut short */
-			memcpy(p->vals, s, k);
+			const char *e = strrchr(s, '\'');
+			int k = e ? (int)(e - s) : (int)strlen(s); /* to the closing quote, or a line cut short */
+			memcpy(p->vals, s, k < p->n ? k : p->n);
 		}
 		p->nb = p->n;
 		return 0;
@@ -520,6 +520,7 @@ static int write_all(int s, const byte *p, int n)
 {
 	while (n > 0) {
 		ssize_t k = send(s, p, n, MSG_NOSIGNAL);
+		if (k < 0 && errno == EINTR) continue;
 		if (k <= 0) return -1;
 		p += k; n -= (int)k;
 	}
@@ -550,6 +551,7 @@ static int read_all(int s, byte *p, int n)
 {
 	while (n > 0) {
 		ssize_t k = recv(s, p, n, 0);
+		if (k < 0 && errno == EINTR) continue;
 		if (k <= 0) return -1;
 		p += k; n -= (int)k;
 	}
@@ -736,7 +738,7 @@ static int link_send(int fd, int mode, int devid, int sf, uint32_t xid, const by
 	}
 	if (req == 0x0200 || req == 0x0900) { /* select.req, separate.req */
 		byte h[10];
-		control_hd(h, l->c.devid, req >> 8, ++l->sysb);
+		control_hd(h, l->c.devid, req == 0x0200 ? 1 : 9, ++l->sysb);
 		if (req == 0x0900) l->status = 0, l->held = 1; /* separated: UDrv connects no more */
 		UNLOCK();
 		if (s < 0) return -999;

@@ -376,6 +376,14 @@ static void trim(char *s)
 	memmove(s, b, strlen(b) + 1);
 }
 
+/* A file named in ini: relative to the ini's folder. */
+static void beside(char *out, const char *ini, const char *v)
+{
+	const char *sl = strrchr(ini, '/');
+	if (v[0] == '/' || !sl) snprintf(out, 256, "%s", v);
+	else snprintf(out, 256, "%.*s/%s", (int)(sl - ini), ini, v);
+}
+
 /* Reads [sect] of ini: 0, or -2 when the file or the section is missing. */
 static int read_ini(const char *ini, const char *sect, Cfg *c)
 {
@@ -409,8 +417,8 @@ static int read_ini(const char *ini, const char *sect, Cfg *c)
 		else if (!strcasecmp(k, "DEVICEID")) c->devid = atoi(v);
 		else if (!strcasecmp(k, "T3")) c->t3 = atoi(v);
 		else if (!strcasecmp(k, "STATISINFO")) c->statis = atoi(v);
-		else if (!strcasecmp(k, "MSGDEF")) snprintf(c->def, sizeof c->def, "%s", v);
-		else if (!strcasecmp(k, "LOGFILE")) snprintf(c->log, sizeof c->log, "%s", v);
+		else if (!strcasecmp(k, "MSGDEF")) beside(c->def, ini, v);
+		else if (!strcasecmp(k, "LOGFILE")) beside(c->log, ini, v);
 	}
 	fclose(f);
 	return found ? 0 : -2;

@@ -1613,7 +1613,7 @@ Class VBIo
                                 tmpFC = iFC
                                 tmpRCnt = StInfo(1)
                                 reqcnt = (reqcnt + 1)
-                                If tmpFC <> iFC Then
+                                If tmpFC <> 0 Then
                                     iFC = (iFC + 1)
                                 End If
                                 ' A count of 0 is treated as 1 so the average never divides by
@@ -1895,7 +1895,7 @@ Quit:
                                 tmpFC = iFC
                                 tmpRCnt = StInfo(1)
                                 reqcnt = (reqcnt + 1)
-                                If tmpFC <> iFC Then
+                                If tmpFC <> 0 Then
                                     iFC = (iFC + 1)
                                 End If
                                 If tmpRCnt = 0 Then

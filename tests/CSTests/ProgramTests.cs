@@ -115,7 +115,7 @@ public class ProgramTests
             e.Send("4");
             string s = e.WaitFor("[Received Primary Message Table]");
             s = e.WaitFor("Req (", 2);
-            Assert.Matches(@"\n    2  49:\s+[3-9]\d*:\s+[3-9]\d*:    0    0:", s);
+            Assert.Matches(@"\n    2  49:\s+([3-9]|\d\d+):\s+([3-9]|\d\d+):    0    0:", s);
         }
     }
 
@@ -127,8 +127,7 @@ public class ProgramTests
         using (h) using (e)
         {
             string s = e.Out;
-            Assert.Contains("(E) Connected\n(E) Select request", s);
-            Assert.Contains("(E) Selected", s);
+            Assert.InRange(s.IndexOf("(E) Select request"), s.IndexOf("(E) Connected") + 1, s.IndexOf("(E) Selected"));
             h.Send("2", "1");
             h.WaitFor("[RECV]  Dev=0x0001  S1F2 ");
             e.Exit();

@@ -82,7 +82,7 @@ Public Class ProgramTests
             p.E.Send("4")
             p.E.WaitFor("[Received Primary Message Table]")
             Dim s As String = p.E.WaitFor("Req (", 2)
-            Assert.Matches("\n    2  49:\s+[3-9]\d*:\s+[3-9]\d*:    0    0:", s)
+            Assert.Matches("\n    2  49:\s+([3-9]|\d\d+):\s+([3-9]|\d\d+):    0    0:", s)
         End Using
     End Sub
 
@@ -90,8 +90,8 @@ Public Class ProgramTests
     Public Sub CommFunctionsConnectAndSelectThroughSend()
         Using env As New Env(), p As New Pair(env, "x802c")
             Dim h As Side = p.H, e As Side = p.E
-            Assert.Contains("(E) Connected" & vbLf & "(E) Select request", e.Out)
-            Assert.Contains("(E) Selected", e.Out)
+            Dim s As String = e.Out
+            Assert.InRange(s.IndexOf("(E) Select request"), s.IndexOf("(E) Connected") + 1, s.IndexOf("(E) Selected"))
             h.Send("2", "1")
             h.WaitFor("[RECV]  Dev=0x0001      S1F2 ")
             e.Exit()

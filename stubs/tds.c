@@ -235,11 +235,9 @@ static int walk(Walk *w, const byte *msg, int *depth, int *form, int *n, int *da
 	return 0;
 }
 
-static int text_len(int form, int nop, const byte *item)
+static int text_len(int nop, const byte *item)
 {
-	int l = item ? (int)(nop > 0 ? strnlen((const char *)item, nop) : strlen((const char *)item)) : 0;
-	(void)form;
-	return l;
+	return item ? (int)(nop > 0 ? strnlen((const char *)item, nop) : strlen((const char *)item)) : 0;
 }
 
 /* Appends one item given as the wrappers hand it (text zero-terminated, numbers in host order). */
@@ -247,7 +245,7 @@ static int build_item(byte *msg, int *pos, int xlen, int form, int nop, const by
 {
 	if (!valid_form(form)) return -22;
 	if (is_text(form)) {
-		int l = text_len(form, nop, item), n = nop > 0 ? nop : l;
+		int l = text_len(nop, item), n = nop > 0 ? nop : l;
 		byte *t = malloc(n + 1);
 		memset(t, ' ', n);
 		memcpy(t, item, l < n ? l : n);
@@ -831,7 +829,7 @@ static int link_send_error(int fd, int mode, int devid, int sf, const byte *rhd,
 	byte body[16], w[10];
 	int pos = 0;
 	memcpy(w, rhd, 10);
-	header_bo(w);
+	if (!(mode & 0x2000)) header_bo(w);
 	put_item(body, &pos, sizeof body, 8, 10, w);
 	return link_send(fd, mode & ~0xff00, devid, sf & 0x7fff, 0, body, pos, NULL);
 }
@@ -1204,7 +1202,7 @@ EXPORT int _TDSMDMssgBuild(int h, int mode, byte *msg, const char *iname, int no
 	v->v = NULL; v->vb = 0;
 	if (!strcmp(n->cname, base)) v->n = item ? *(const int *)item : 0;
 	else if (is_text(n->form)) {
-		int l = text_len(n->form, nop, item), sz = nop > 0 ? nop : n->n > 0 ? n->n : l;
+		int l = text_len(nop, item), sz = nop > 0 ? nop : n->n > 0 ? n->n : l;
 		v->v = malloc(sz + 1);
 		memset(v->v, ' ', sz);
 		memcpy(v->v, item, l < sz ? l : sz);

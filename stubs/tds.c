@@ -55,6 +55,14 @@ static int valid_form(int f)
 	       f == 28 || f == 32 || f == 36 || f == 40 || f == 41 || f == 42 || f == 44;
 }
 
+/* Swaps each element's bytes: host order to big-endian and back. */
+static void to_host(const byte *src, byte *dst, int form, int bytes)
+{
+	int s = esz(form);
+	for (int e = 0; e + s <= bytes; e += s)
+		for (int b = 0; b < s; b++) dst[e + b] = src[e + s - 1 - b];
+}
+
 /* Appends one item: header, then the elements of data (host order) big-endian. -7 past xlen. */
 static int put_item(byte *msg, int *pos, int xlen, int form, int n, const byte *data)
 {
@@ -63,9 +71,7 @@ static int put_item(byte *msg, int *pos, int xlen, int form, int n, const byte *
 	if (len > 0xffffff || *pos + 1 + nlb + bytes > xlen) return -7;
 	msg[(*pos)++] = (byte)(form << 2 | nlb);
 	for (int i = nlb - 1; i >= 0; i--) msg[(*pos)++] = (byte)(len >> (8 * i));
-	int s = esz(form);
-	for (int e = 0; e < (form == 0 ? 0 : n); e++)
-		for (int b = 0; b < s; b++) msg[*pos + e * s + b] = data[e * s + s - 1 - b];
+	if (bytes > 0) to_host(data, msg + *pos, form, bytes);
 	*pos += bytes;
 	return 0;
 }
@@ -83,14 +89,6 @@ static int get_item(const byte *msg, int len, int pos, int *form, int *n, int *d
 	if (*data + l > len || l % esz(*form)) return -1;
 	*n = l / esz(*form);
 	return 0;
-}
-
-/* Copies an item's elements to host order. */
-static void to_host(const byte *src, byte *dst, int form, int bytes)
-{
-	int s = esz(form);
-	for (int e = 0; e + s <= bytes; e += s)
-		for (int b = 0; b < s; b++) dst[e + b] = src[e + s - 1 - b];
 }
 
 static const char *label(int form)
@@ -1066,6 +1064,13 @@ static int encode(Md *m, Node *n, byte *msg, int *pos, int *idx, int ni)
 	         : put_item(msg, pos, m->bxlen, n->form, n->defb / esz(n->form), n->def);
 }
 
+static void found_add(Md *m, const char *key, int form, int n, int pos)
+{
+	m->found = realloc(m->found, (m->nfound + 1) * sizeof *m->found);
+	m->found[m->nfound++] = (Val){"", form, n, pos, NULL, 0};
+	strcpy(m->found[m->nfound - 1].key, key);
+}
+
 /* Matches the body at *pos against node; records the named items and counts found. */
 static int match(Md *m, Node *n, const byte *msg, int len, int *pos, int *idx, int ni, int rec)
 {
@@ -1077,10 +1082,7 @@ static int match(Md *m, Node *n, const byte *msg, int len, int *pos, int *idx, i
 		*pos = data;
 		if (n->cname[0] && rec) {
 			key_of(k, n->cname, idx, ni);
-			m->found = realloc(m->found, (m->nfound + 1) * sizeof *m->found);
-			m->found[m->nfound++] = (Val){"", 28, 1, -1, NULL, 0};
-			strcpy(m->found[m->nfound - 1].key, k);
-			m->found[m->nfound - 1].n = cnt;
+			found_add(m, k, 28, cnt, -1); /* a count: no data in the body */
 		}
 		for (int i = 0; i < cnt; i++) {
 			if (n->cname[0]) idx[ni] = i + 1;
@@ -1091,11 +1093,7 @@ static int match(Md *m, Node *n, const byte *msg, int len, int *pos, int *idx, i
 	}
 	if (n->name[0] && rec) {
 		key_of(k, n->name, idx, ni);
-		m->found = realloc(m->found, (m->nfound + 1) * sizeof *m->found);
-		Val *v = &m->found[m->nfound++];
-		memset(v, 0, sizeof *v);
-		strcpy(v->key, k);
-		v->form = form; v->n = cnt; v->pos = data;
+		found_add(m, k, form, cnt, data);
 	}
 	*pos = data + cnt * esz(form);
 	return 0;

@@ -589,9 +589,9 @@ namespace TDCSSTest
                     TDS._MssgBuild(mh, 0, ref b,  0,  y,   m);
                     for(j=0;j<y;j++) {
                         TDS._MssgBuild(mh, 0, ref b,  0,   2, m);
-                        s = string.Format("WAFER({0,0:d4}-{1,0:d1}-{2,0:d2})", cnt249, i+ 1, i+ 2);
+                        s = string.Format("WAFER({0,0:d4}-{1,0:d1}-{2,0:d2})", cnt249, i+1, j+1);
                         TDS._MssgBuild(mh, 0, ref b, 16,  20, s);
-                        s = string.Format("PPID ({0,0:d4}-{1,0:d1}-{2,0:d2})", cnt249, i+ 1, i+ 2);
+                        s = string.Format("PPID ({0,0:d4}-{1,0:d1}-{2,0:d2})", cnt249, i+1, j+1);
                         TDS._MssgBuild(mh, 0, ref b, 16,  16, s);
                     }
                 }
@@ -811,9 +811,9 @@ namespace TDCSSTest
             string s, s1, s2, s3, s4, s5;
 
             rc = TDS._GetVersion(out s, out s1, out s2, out s3, out s4, out s5);
-            e("Version = %-20s %-20s\n", s, s);
-            e("Date    = %-20s %-20s\n", s2, s2);
-            e("Compile = %-20s %-20s\n", s4, s4);
+            e("Version = %-20s %-20s\n", s, s1);
+            e("Date    = %-20s %-20s\n", s2, s3);
+            e("Compile = %-20s %-20s\n", s4, s5);
             e("#of Bit = %d\n", rc);
 
             if(FuncType !=0) flg |= 1;

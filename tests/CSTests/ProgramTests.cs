@@ -21,7 +21,10 @@ public class ProgramTests
         using var env = new Env();
         using var p = env.Start("");
         string s = p.WaitFor("send_sleep  : Wait time");
-        Assert.Contains("Version = 1.00 (stand-in)", s);
+        TDCSL.TDS._GetVersion(out var v, out var v1, out var d, out var d1, out var c, out var c1);
+        Assert.Contains($"Version = {v,-20} {v1}", s);
+        Assert.Contains($"Date    = {d,-20} {d1}", s);
+        Assert.Contains($"Compile = {c,-20} {c1}", s);
         Assert.Contains("#of Bit = 64", s);
         Assert.Contains("option      =0x802d,32813", s);
         Assert.Contains("MssgDispType=0x20", s);
@@ -59,7 +62,10 @@ public class ProgramTests
             Assert.Contains("<K [23] 'これは ｺﾒﾝﾄ (CSIo) です'>", s);
             Assert.Contains("<K [23] 'This is コメント (CSIo)'>", h.WaitFor("-3.2109876543210986e-179>"));
             h.Send("2", "3");
-            Assert.Contains("<A [20] 'LOTID (0001)        '>", h.WaitFor("[RECV]  Dev=0x0001  S2F50"));
+            s = h.WaitFor("[RECV]  Dev=0x0001  S2F50");
+            Assert.Contains("<A [20] 'LOTID (0001)        '>", s);
+            Assert.Contains("'WAFER(0001-1-01)    '>", s);
+            Assert.Contains("'WAFER(0001-1-02)    '>", s);
             e.Send("2", "3");
             e.WaitFor("[RECV]  Dev=0x0001  S6F12");
             Assert.Contains("[SEND]  Dev=0x0001  S6F12", h.WaitFor("<U2 [1] 1>"));

@@ -476,7 +476,7 @@ namespace TDCSL
 
 		public static unsafe int _TDCSSMDMssgNext(int md, int mode, byte[] smsg, string iname, int not, out string item)
 		{
-			byte[] buff = new byte[1024]; int r; item = ""; 
+			byte[] buff = new byte[System.Math.Max(1024, smsg.Length + 1)]; int r; item = ""; 
 			fixed(byte* ptr = buff){
 				if((r = _TDSMDMssgNext(md, mode, smsg, TDS.GetBytes(iname), not, ptr)) > 0){
 					item = TDS.GetString(buff);
@@ -727,7 +727,7 @@ namespace TDCSL
 
 		public static unsafe int _TDCSSSMMssgNext(int md, int mode, byte[] smsg, string iname, int not, out string item)
 		{
-			byte[] buff = new byte[1024]; int r; item = ""; 
+			byte[] buff = new byte[System.Math.Max(1024, smsg.Length + 1)]; int r; item = ""; 
 			fixed(byte* ptr = buff){
 				if((r = _TDSSMMssgNext(md, mode, smsg, TDS.GetBytes(iname), not, ptr)) > 0){
 					item = TDS.GetString(buff);
@@ -964,7 +964,7 @@ namespace TDCSL
 
 		public static unsafe int _TDCSSTSMssgNext(int md, int mode, byte[] smsg, string iname, int not, out string item)
 		{
-			byte[] buff = new byte[1024]; int r; item = ""; 
+			byte[] buff = new byte[System.Math.Max(1024, smsg.Length + 1)]; int r; item = ""; 
 			fixed(byte* ptr = buff){
 				if((r = _TDSTSMssgNext(md, mode, smsg, TDS.GetBytes(iname), not, ptr)) > 0){
 					item = TDS.GetString(buff);

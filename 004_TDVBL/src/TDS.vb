@@ -320,9 +320,10 @@ Partial Public Class TDS
     Dim ret As Integer
     Dim item_ As Byte()
 
-    ' ReDim with an upper bound of 1024 gives 1025 bytes. The value is decoded only when ret is
-    ' positive; zero or negative gives an empty item. NextL, by contrast, also decodes on zero.
-    ReDim item_(1024)
+    ' ReDim takes an upper bound: at least 1025 bytes, and room for an item as long as the whole
+    ' message. The value is decoded only when ret is positive; zero or negative gives an empty
+    ' item. NextL, by contrast, also decodes on zero.
+    ReDim item_(Math.Max(1024, smsg.Length))
 
     ret = __TDSMDMssgNextStr(md, mode, smsg, GetBytes(iname), nop, item_)
     If ret > 0 Then

@@ -96,6 +96,13 @@ public class LinkTests
             Assert.Equal("LOT-7".PadRight(20), lot);
             Assert.True(TDS._MDMssgNext(md, 0, b, "WAFERID:1:3", 0, out w) < 0);
             TDS._MDMssgExit(md, 0, b);
+            byte[] lb = new byte[4096];
+            TDS._MDMssgInit(md, 0, ref lb, 4096, "S2F50_E");
+            TDS._MDMssgBuild(md, 0, ref lb, "LOTID", 2000, "LOT-8");
+            Assert.Equal(1, TDS._MDMssgFind(md, 0, lb, TDS._MDMssgEnd(md, 0, ref lb), 0x0232, out name));
+            Assert.Equal(2000, TDS._MDMssgNext(md, 0, lb, "LOTID", 0, out lot));
+            Assert.Equal("LOT-8".PadRight(2000), lot);
+            TDS._MDMssgExit(md, 0, lb);
 
             byte[] rhd = { 0, 1, 0x82, 0x31, 0, 0, 0, 0, 0, 1 };
             int r = TDS._MDMssgAutoRes(md, 0, rhd, ref b, len, 1024, out string rn, out string sn, out int sf);

@@ -98,10 +98,17 @@ Public Class LinkTests
                 Assert.Equal(42S, id(0))
                 Dim form As Integer, n As Integer
                 Assert.Equal(0, Td._TDSMDMssgNextL(md, &H20, b, form, n, s))
-                Assert.Equal("<L [3]", s)
+                Assert.Equal(("<L [3]", 3), (s, n))
                 Assert.Equal(1, Td._TDSMDMssgNextL(md, &H20, b, form, n, s))
                 Assert.Equal("  <U2 [1] 42>", s)
                 Td._TDSMDMssgExit(md, 0, b)
+                Dim lb(4095) As Byte
+                Td._TDSMDMssgInit(md, 0, lb, 4096, "S2F50_E")
+                Td._TDSMDMssgBuild(md, 0, lb, "LOTID", 2000, "LOT-8")
+                Assert.Equal(1, Td._TDSMDMssgFind(md, 0, lb, Td._TDSMDMssgEnd(md, 0, lb), &H232, name))
+                Assert.Equal(2000, Td._TDSMDMssgNext(md, 0, lb, "LOTID", 0, s))
+                Assert.Equal("LOT-8".PadRight(2000), s)
+                Td._TDSMDMssgExit(md, 0, lb)
 
                 Dim rhd As Byte() = {0, 1, &H86, &HB, 0, 0, 0, 0, 0, 1}, rn As String = "", sn As String = "", sf As Integer
                 Dim r As Integer = Td._TDSMDMssgAutoRes(md, 0, rhd, b, len, 1024, rn, sn, sf)

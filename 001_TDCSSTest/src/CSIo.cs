@@ -927,7 +927,7 @@ namespace TDCSSTest
                     if(UseRecvThrd==0) printf("Req (0:Exit 1:Recv 2:Send 4:Statistic Report) : ");
                     else               printf("Req (0:Exit 2:Send 3:Continuous 4:Statistic Report) : ");
                     
-                    if((req=Convert.ToInt32(System.Console.ReadLine()))==0) break;
+                    if(!int.TryParse(System.Console.ReadLine(), out req) || req==0) break;
                     if(req==1) {
                         if(FuncType==0) rc=TDS._CommRecv(Fd,r1, out r,out dsf,out xid,ref wb,1024*1024,ref wh);
                         else            rc=TDS._UDrvRecv(Fd,r1, out r,out dsf,out xid,ref wb,1024*1024,ref wh);
@@ -946,7 +946,7 @@ namespace TDCSSTest
                         else
                             printf("Message(1:S1F1 2:S1F21 3:S2F49) : ");
 
-                        switch(Convert.ToInt32(System.Console.ReadLine())) {
+                        switch(int.TryParse(System.Console.ReadLine(), out int m) ? m : 0) {
                             case  (1): rc = SendS1F1(); break;
                             case  (2): rc = SendS1F21(); break;
                             case  (3): rc = SendS2F49(); break;
@@ -958,6 +958,8 @@ namespace TDCSSTest
                     } else if(req==3) {
                         int c,xx;
                         Break=xx=0;
+                        /* Ctrl+C (Break) ends the sending and the program */
+                        System.Console.CancelKeyPress += (o, a) => { a.Cancel = true; Break = 1; };
                         while(Break==0) {
                             Thread.Sleep(SendWait);
                             if(FuncType==0) c=TDS._CommStatus(Fd,0);
@@ -972,6 +974,7 @@ namespace TDCSSTest
                             xx++;
                         }
                         rc=0;
+                        break;
                     } else if(req==4) {
                         int[] werr = new int[64];
                         int num, exc, i, j, j2, k;
@@ -1071,7 +1074,7 @@ namespace TDCSSTest
                     rc = 0;
                     if(UseRecvThrd==0) printf("Req (0:Exit 1:Recv 2:Send 4:Statistic Report) : ");
                     else               printf("Req (0:Exit 2:Send 3:Continuous 4:Statistic Report) : ");
-                    if((req=Convert.ToInt32(System.Console.ReadLine()))==0) break;
+                    if(!int.TryParse(System.Console.ReadLine(), out req) || req==0) break;
                     if(req==1) {
                         if(FuncType==0) rc=TDS._CommRecv(Fd,r1,out r,out dsf,out xid,ref wb,1024*1024,ref wh);
                         else            rc=TDS._UDrvRecv(Fd,r1,out r,out dsf,out xid,ref wb,1024*1024,ref wh);
@@ -1093,7 +1096,7 @@ namespace TDCSSTest
                             printf("Message(1:S1F1 2:S1F21 3:S6F11   6:S1F2 7:S1F22 8:S2F50) : ");
                         else
                             printf("Message(1:S1F1 2:S1F21 3:S6F11) : ");
-                        switch(Convert.ToInt32(System.Console.ReadLine())) {
+                        switch(int.TryParse(System.Console.ReadLine(), out int m) ? m : 0) {
                             case  (1): rc = SendS1F1(); break;
                             case  (2): rc = SendS1F21(); break;
                             case  (3): rc = SendS6F11(); break;
@@ -1105,6 +1108,8 @@ namespace TDCSSTest
                     } else if(req==3) {
                         int c, xx;
                         Break=xx=0;
+                        /* Ctrl+C (Break) ends the sending and the program */
+                        System.Console.CancelKeyPress += (o, a) => { a.Cancel = true; Break = 1; };
                         while(Break==0) {
                             Thread.Sleep(SendWait);
                             if(FuncType==0) c=TDS._CommStatus(Fd,0);
@@ -1119,6 +1124,7 @@ namespace TDCSSTest
                             xx++;
                         }
                         rc=0;
+                        break;
                     } else if(req==4) {
                         int[] werr = new int[64];
                         int num, exc, i, j, j2, k;

@@ -345,7 +345,7 @@ Module VBIoProgram
             ks = String.Format("NOI2:{0,0:d1}", j)
             ids(0) = nd
             Td._TDSMDMssgBuild(Md, 0, msg, ks, 1, ids)
-            For i = 0 To nd
+            For i = 1 To nd
                 ks = String.Format("WAFERID:{0,0:d1}:{1,0:d1}", j, i)
                 ds = String.Format("WAFERID[{0,0:d4}-{1,0:d1}-{2,0:d2}]", ct, j, i)
                 Td._TDSMDMssgBuild(Md, 0, msg, ks, 0, ds)
@@ -568,8 +568,8 @@ Module VBIoProgram
                 rtn = 0
                 Console.Write("Req (0:Exit 2:Send) : ")
                 inp = Console.ReadLine
-                ' Empty or non-numeric input throws FormatException, and nothing here catches it.
-                sel = Integer.Parse(inp)
+                ' Empty or non-numeric input gives 0, and so Exit.
+                sel = Val(inp)
 
                 If (sel = 0) Then
                     Exit While
@@ -591,7 +591,7 @@ Module VBIoProgram
 
                     ' Options 6 and 7 are not shown in the prompt. Any number not listed sends
                     ' nothing and leaves rtn at 0.
-                    Select Case Integer.Parse(inp)
+                    Select Case Val(inp)
                         Case 1
                             rtn = SendS1F1()
 
@@ -664,7 +664,7 @@ Module VBIoProgram
                         rtn = 0
                         Console.Write("Req (0:Exit 2:Send) : ")
                         inp = Console.ReadLine
-                        sel = Integer.Parse(inp)
+                        sel = Val(inp)
 
                         If (sel = 0) Then
                             Exit While
@@ -681,7 +681,7 @@ Module VBIoProgram
                             Console.Write("Message(1:S1F1 2:S6F11) : ")
                             inp = Console.ReadLine
 
-                            Select Case Integer.Parse(inp)
+                            Select Case Val(inp)
                                 Case 1
                                     rtn = SendS1F1()
 

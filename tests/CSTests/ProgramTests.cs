@@ -40,7 +40,8 @@ public class ProgramTests
         {
             Assert.Contains("Selected   (0x0001)", h.WaitFor("STATUS = 992"));
             e.WaitFor("STATUS = 992");
-            Assert.Contains("(E) Separated", e.Exit());
+            e.Send("2", "", "");
+            e.WaitFor("(E) Separated");
             h.WaitFor("Separated  (0x0001)");
             h.Exit();
         }
@@ -117,6 +118,7 @@ public class ProgramTests
             {
                 h.Send("3");
                 e.WaitFor("[SEND]  Dev=0x0001  S2F50", 3);
+                Assert.Equal(0, h.Interrupt());
             }
             e.Send("4");
             string s = e.WaitFor("[Received Primary Message Table]");

@@ -90,6 +90,14 @@ sealed class Side : IDisposable
         return Out;
     }
 
+    /// Ctrl+C, as a terminal sends it; gives the exit code.
+    public int Interrupt()
+    {
+        Process.Start("kill", $"-INT {p.Id}")!.WaitForExit();
+        if (!p.WaitForExit(15000)) throw new TimeoutException(Out);
+        return p.ExitCode;
+    }
+
     public void Dispose()
     {
         if (!p.HasExited) p.Kill();

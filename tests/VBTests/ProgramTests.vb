@@ -9,6 +9,9 @@ Public Class ProgramTests
             Assert.Contains("#of Bit =64", s)
             Assert.Contains("option      =0x802d,32813", s)
             Assert.Contains("Usage: VBIo {h|e} [option [send_wait [send_sleep]]]", s)
+            Using q As Side = env.Start("u 5")
+                Assert.Contains("option      =0x05,5", q.WaitFor("Usage: VBIo"))
+            End Using
         End Using
     End Sub
 
@@ -18,7 +21,8 @@ Public Class ProgramTests
             Dim h As Side = p.H, e As Side = p.E
             Assert.Contains("Selected   (0x0001)", h.WaitFor("STATUS = 992"))
             e.WaitFor("STATUS = 992")
-            Assert.Contains("(E) Separated", e.Exit())
+            e.Send("2", "", "")
+            e.WaitFor("(E) Separated")
             h.WaitFor("Separated  (0x0001)")
             h.Exit()
         End Using
@@ -78,7 +82,7 @@ Public Class ProgramTests
         Using env As New Env(), p As New Pair(env, "")
             p.H.Send("3")
             p.E.WaitFor("[SEND]  Dev=0x0001     S2F50", 3)
-            p.H.Dispose()
+            Assert.Equal(0, p.H.Interrupt())
             p.E.Send("4")
             p.E.WaitFor("[Received Primary Message Table]")
             Dim s As String = p.E.WaitFor("Req (", 2)

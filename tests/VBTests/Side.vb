@@ -103,6 +103,13 @@ Friend NotInheritable Class Side
         Return Out
     End Function
 
+    ''' <summary>Ctrl+C, as a terminal sends it; gives the exit code.</summary>
+    Public Function Interrupt() As Integer
+        Process.Start("kill", "-INT " & p.Id).WaitForExit()
+        If Not p.WaitForExit(15000) Then Throw New TimeoutException(Out)
+        Return p.ExitCode
+    End Function
+
     Private done As Boolean
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -865,7 +865,7 @@ Class VBIo
                 mmsg = String.Format("NOI2:{0,0:d1}", ii)
                 mv(0) = wafs
                 Td._TDSMDMssgBuild(Md, 0, rmsg, mmsg, 1, mv)
-                For lot = 0 To wafs
+                For lot = 1 To wafs
                     mmsg = String.Format("WAFERID:{0,0:d1}:{1,0:d1}", ii, lot)
                     name = String.Format("WAFERID[{0,0:d4}-{1,0:d1}-{2,0:d2}]", lotid, ii, lot)
                     Td._TDSMDMssgBuild(Md, 0, rmsg, mmsg, 0, name)
@@ -1125,8 +1125,8 @@ Class VBIo
         Dim did, ops, sf, xid As Integer
         Dim req As Integer
 
-        ' Break is set to 1 only at ENDF in Host or Equip. The thread finishes any receive call in
-        ' progress before it sees the flag.
+        ' Break is set to 1 at ENDF in Host or Equip, or by Ctrl+C while sending continuously. The
+        ' thread finishes any receive call in progress before it sees the flag.
         While Break = 0  'Do until the exit flag is turned ON
 
             req = 0
@@ -1216,7 +1216,7 @@ Class VBIo
             ' on text that is not a number.
             If ((argv(1).Length > 1) And (String.Compare(argv(1).Substring(0, 1), "x", True) = 0)) Then
                 ops = Convert.ToInt32(argv(1).Substring(1), 16)
-            ElseIf ((argv(1).Length > 2) And (String.Compare(argv(1).Substring(0, 1), "0", True) = 0) And (String.Compare(argv(1).Substring(1, 1), "x", True) = 0)) Then
+            ElseIf ((argv(1).Length > 2) AndAlso (String.Compare(argv(1).Substring(0, 1), "0", True) = 0) AndAlso (String.Compare(argv(1).Substring(1, 1), "x", True) = 0)) Then
                 ops = Convert.ToInt32(argv(1).Substring(2), 16)
             Else
                 ops = Convert.ToInt32(argv(1))
@@ -1422,8 +1422,8 @@ Class VBIo
 
             req = Console.ReadLine()
 
-            ' Integer.Parse throws on empty or non-numeric input, and nothing here catches it.
-            sv = Integer.Parse(req)                 'String to numerical value conversion
+            ' Val gives 0, and so Exit, for empty or non-numeric input.
+            sv = Val(req)                 'String to numerical value conversion
             If sv = 0 Then                             'Exit program
                 Exit Do
 
@@ -1460,7 +1460,7 @@ Class VBIo
 
                 req = Console.ReadLine()
 
-                Select Case Integer.Parse(req)     'Transmitting message type selection
+                Select Case Val(req)     'Transmitting message type selection
 
                     Case 1
                         rtn = SendS1F1()            'Transmit S1F1 message
@@ -1484,6 +1484,11 @@ Class VBIo
             ElseIf (sv = 3) Then
                 Break = 0
                 sct = 0
+                ' Ctrl+C (Break) ends the sending and the program.
+                AddHandler Console.CancelKeyPress, Sub(o, a)
+                                                       a.Cancel = True
+                                                       Break = 1
+                                                   End Sub
                 ' This loop ends only when Break becomes nonzero.
                 While Break = 0       'Do until Break command is entered
 
@@ -1515,6 +1520,7 @@ Class VBIo
                 End While
 
                 rtn = 0
+                Exit Do
 
             ElseIf (sv = 4) Then
 
@@ -1543,7 +1549,7 @@ Class VBIo
                                 sv = ii2
                                 effts = stn(1)
                                 sct = sct + 1
-                                If (sv <> ii2) Then
+                                If (sv <> 0) Then
                                     ii2 = ii2 + 1
                                 End If
                                 ' The average divides total time stn(14) by the count stn(1), with
@@ -1705,7 +1711,7 @@ ENDF:
 
             req = Console.ReadLine()
 
-            sv = Integer.Parse(req)                 'String to numerical value conversion
+            sv = Val(req)                 'String to numerical value conversion
             If sv = 0 Then                                 'Exit program
                 Exit Do
 
@@ -1739,7 +1745,7 @@ ENDF:
 
                 req = Console.ReadLine()
 
-                Select Case Integer.Parse(req)                             'Transmitting message type selection
+                Select Case Val(req)                             'Transmitting message type selection
                     Case 1
                         rtn = SendS1F1()            'Transmit S1F1 message
 
@@ -1762,6 +1768,11 @@ ENDF:
             ElseIf (sv = 3) Then
                 Break = 0
                 sct = 0
+                ' Ctrl+C (Break) ends the sending and the program.
+                AddHandler Console.CancelKeyPress, Sub(o, a)
+                                                       a.Cancel = True
+                                                       Break = 1
+                                                   End Sub
                 While Break = 0       'Continue loop until Break command is entered.
 
                     Sleep(SendWait)             'Adjust send interval
@@ -1787,6 +1798,7 @@ ENDF:
                 End While
 
                 rtn = 0
+                Exit Do
 
             ElseIf (sv = 4) Then
 
@@ -1812,7 +1824,7 @@ ENDF:
                                 sv = ii2
                                 effts = stn(1)
                                 sct = sct + 1
-                                If (sv <> ii2) Then
+                                If (sv <> 0) Then
                                     ii2 = ii2 + 1
                                 End If
                                 If (effts = 0) Then

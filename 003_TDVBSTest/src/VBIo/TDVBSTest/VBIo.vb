@@ -1285,7 +1285,7 @@ Class VBIo
 
             If (argv(1).Length > 1) And (String.Compare(argv(1).Substring(0, 1), "x", True) = 0) Then
                 optdefaultval = Convert.ToInt32(argv(1).Substring(1), 16)
-            ElseIf (argv(1).Length > 2) And (String.Compare(argv(1).Substring(0, 1), "0", True) = 0) And (String.Compare(argv(1).Substring(1, 1), "x", True) = 0) Then
+            ElseIf (argv(1).Length > 2) AndAlso (String.Compare(argv(1).Substring(0, 1), "0", True) = 0) AndAlso (String.Compare(argv(1).Substring(1, 1), "x", True) = 0) Then
                 optdefaultval = Convert.ToInt32(argv(1).Substring(2), 16)
             Else
                 optdefaultval = Convert.ToInt32(argv(1))
@@ -1493,8 +1493,8 @@ Class VBIo
             Else
                 Console.Write("Req (0:Exit 2:Send 3:Continuous 4:Statistic Report) : ")
             End If
-            ' Integer.Parse throws on empty or non-numeric input.
-            req = Integer.Parse(Console.ReadLine())
+            ' Val gives 0, and so Exit, for empty or non-numeric input.
+            req = Val(Console.ReadLine())
 
             If req = 0 Then
                 GoTo Quit
@@ -1536,7 +1536,7 @@ Class VBIo
                     Console.Write("Message(1:S1F1 2:S1F21 3:S2F49) : ")
                 End If
 
-                Select Case Integer.Parse(Console.ReadLine())
+                Select Case Val(Console.ReadLine())
                     Case 1
                         ret = SendS1F1()
                     Case 2
@@ -1553,6 +1553,11 @@ Class VBIo
             ElseIf req = 3 Then
                 Break = 0
                 Wait = 0
+                ' Ctrl+C (Break) ends the sending and the program.
+                AddHandler Console.CancelKeyPress, Sub(o, a)
+                                                       a.Cancel = True
+                                                       Break = 1
+                                                   End Sub
                 ' Sends once every SendWait ms while status is 3. A failed send adds ERROR_SLEEP.
                 ' Wait counts every pass, selected or not, and passes 0, 10, 20... add SendSleep.
                 While (Break = 0)
@@ -1579,6 +1584,7 @@ Class VBIo
                     Wait += 1
                 End While
                 ret = 0
+                GoTo Quit
             ElseIf req = 4 Then
                 reqcnt = 0
                 Dim dirct As Integer
@@ -1784,7 +1790,7 @@ Quit:
             Else
                 Console.Write("Req (0:Exit 2:Send 3:Continuous 4:Statistic Report) : ")
             End If
-            req = Integer.Parse(Console.ReadLine())
+            req = Val(Console.ReadLine())
 
             If req = 0 Then
                 ' Unlike Host, exit leaves the loop and still reaches the separate step below.
@@ -1823,7 +1829,7 @@ Quit:
                     Console.Write("Message(1:S1F1 2:S1F21 3:S6F11) : ")
                 End If
 
-                Select Case Integer.Parse(Console.ReadLine())
+                Select Case Val(Console.ReadLine())
                     Case 1
                         ret = SendS1F1()
                     Case 2
@@ -1840,6 +1846,11 @@ Quit:
             ElseIf req = 3 Then
                 Break = 0
                 Wait = 0
+                ' Ctrl+C (Break) ends the sending and the program.
+                AddHandler Console.CancelKeyPress, Sub(o, a)
+                                                       a.Cancel = True
+                                                       Break = 1
+                                                   End Sub
                 While (Break = 0)
                     Sleep(SendWait)
                     If FuncType = 0 Then
@@ -1863,6 +1874,7 @@ Quit:
                     Wait += 1
                 End While
                 ret = 0
+                Exit While
             ElseIf req = 4 Then
                 reqcnt = 0
                 Dim dirct As Integer

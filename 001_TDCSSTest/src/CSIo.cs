@@ -973,7 +973,6 @@ namespace TDCSSTest
                             }
                             xx++;
                         }
-                        rc=0;
                         break;
                     } else if(req==4) {
                         int[] werr = new int[64];
@@ -1123,7 +1122,6 @@ namespace TDCSSTest
                             }
                             xx++;
                         }
-                        rc=0;
                         break;
                     } else if(req==4) {
                         int[] werr = new int[64];

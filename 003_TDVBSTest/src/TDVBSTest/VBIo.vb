@@ -1519,7 +1519,6 @@ Class VBIo
                     sct = sct + 1
                 End While
 
-                rtn = 0
                 Exit Do
 
             ElseIf (sv = 4) Then
@@ -1797,7 +1796,6 @@ ENDF:
                     sct = sct + 1
                 End While
 
-                rtn = 0
                 Exit Do
 
             ElseIf (sv = 4) Then

@@ -1583,7 +1583,6 @@ Class VBIo
                     End If
                     Wait += 1
                 End While
-                ret = 0
                 GoTo Quit
             ElseIf req = 4 Then
                 reqcnt = 0
@@ -1873,7 +1872,6 @@ Quit:
                     End If
                     Wait += 1
                 End While
-                ret = 0
                 Exit While
             ElseIf req = 4 Then
                 reqcnt = 0

@@ -3,7 +3,7 @@
  * wrappers' calls and ../shared/STANDIN.md: SECS-II messages (Mssg), an HSMS-like link over TCP
  * set by an ini section (Comm and UDrv), and message definitions read from a text file (MDMssg;
  * SMMssg and TSMssg are the same functions). Each entry point is exported under the name that
- * TDCSL imports (_TDSxxx) and the one that TDVBL's TDS.2.vb declares (_TDSxxxC). */
+ * TDCSL imports (_TDSxxx) and the one that TDVBL's TDS.Declares.vb declares (_TDSxxxC). */
 #include <arpa/inet.h>
 #include <ctype.h>
 #include <errno.h>

@@ -137,22 +137,22 @@ Class VBIo
         Dim f4 As Single() = New Single(64) {}
         Dim f8 As Double() = New Double(32) {}
         Dim wfoot As String
-        Dim wstrDirect As String
-        Dim wstrWsBit As String
+        Dim wstrWBit As String
+        Dim wstrRBit As String
         Dim mid As Integer
         Dim wstrDevID As String
         Dim wstrMssgID As String
         Dim wlenMssgName As Integer
 
         mid = 0
-        wstrWsBit = " "
+        wstrRBit = " "
         ' Bit 15 of the device ID shows as "R", and bit 15 of sf shows as "W".
         If (did And &H8000) <> 0 Then
-            wstrWsBit = "R"
+            wstrRBit = "R"
         End If
-        wstrDirect = " "
+        wstrWBit = " "
         If (sf And &H8000) <> 0 Then
-            wstrDirect = "W"
+            wstrWBit = "W"
         End If
 
         Dim flg As Integer
@@ -166,9 +166,8 @@ Class VBIo
         ' shown separately.
         wstrMssgID = String.Format("S{0}F{1}", (sf And &H7F00) / 256, sf And &HFF)
 
-        ' The shift count here is E_BUSY, which is 16. XId therefore prints as high.low 16-bit
-        ' halves, e.g. &H00010005 shows as 0x0001.0005.
-        Console.WriteLine("[{0}]  Dev={1,6}  {2,8}  {3}{4}  XId=0x{5:x4}.{6:x4}  Len={7,4}  Head=0x{8:x2},{9:x2},{10:x2},{11:x2},{12:x2},{13:x2},{14:x2},{15:x2},{16:x2},{17:x2}", type(tp), wstrDevID, wstrMssgID, wstrWsBit, wstrDirect, xid >> E_BUSY And 65535, xid And 65535, _
+        ' XId prints as high.low 16-bit halves, e.g. &H00010005 shows as 0x0001.0005.
+        Console.WriteLine("[{0}]  Dev={1,6}  {2,8}  {3}{4}  XId=0x{5:x4}.{6:x4}  Len={7,4}  Head=0x{8:x2},{9:x2},{10:x2},{11:x2},{12:x2},{13:x2},{14:x2},{15:x2},{16:x2},{17:x2}", type(tp), wstrDevID, wstrMssgID, wstrRBit, wstrWBit, xid >> 16 And 65535, xid And 65535, _
                           len, hd(0), hd(1), hd(2), hd(3), hd(4), _
                           hd(5), hd(6), hd(7), hd(8), hd(9))
 
@@ -279,7 +278,7 @@ Class VBIo
                         ' flg And &H70 is &H20 only when MssgDispType is &H20 (SML format). It is
                         ' then greater than 16, so closing ">" lines are printed only in that
                         ' format.
-                        If (flg And &H70) > E_BUSY Then
+                        If (flg And &H70) > &H10 Then
                             DispSECSMssgRightParentheses(wmd, wlenMssgName)
                         End If
 
@@ -291,7 +290,7 @@ Class VBIo
                         ' An empty list (format 0, length 0) is closed at once, one level deeper
                         ' than its own line. For example, at level 2 one ">" is printed with 6
                         ' spaces.
-                        If ((flg And &H70) > E_BUSY) And (Lv = 0) And (Lk = 0) Then
+                        If ((flg And &H70) > &H10) And (Lv = 0) And (Lk = 0) Then
 
                             DispSECSMssgRightParentheses(wmd + 1, wmd)
                         End If
@@ -302,7 +301,7 @@ Class VBIo
 
                 ' After the last item, every list still open is closed, down to level 0.
                 If MssgUseNextL <> 0 Then
-                    If (flg And &H70) > E_BUSY Then
+                    If (flg And &H70) > &H10 Then
                         DispSECSMssgRightParentheses(wmd, 0)
                     End If
                 End If
@@ -552,15 +551,15 @@ Class VBIo
             flg = (flg Or &H2000)
         End If
         If FuncType = 0 Then
-            ret = Td._TDSCommSend(Fd, flg, CInt(&HFFFFFFFF), s, xid, _
+            ret = Td._TDSCommSend(Fd, flg, -1, s, xid, _
                                   msg, mlen, hd)
         Else
-            ret = Td._TDSUDrvSend(Fd, flg, CInt(&HFFFFFFFF), s, xid, _
+            ret = Td._TDSUDrvSend(Fd, flg, -1, s, xid, _
                                   msg, mlen, hd)
         End If
         ' The send result is passed as the XId to display, and also as rtn, so a failed send
         ' prints as an error or status.
-        DispData(2, hd, CInt(&HFFFFFFFF), s, ret, _
+        DispData(2, hd, -1, s, ret, _
                  msg, mlen, ret)
         Return ret
     End Function
@@ -616,10 +615,8 @@ Class VBIo
         If (MssgUseFile And &H80) = 0 Then
             mid = Td._TDSMssgInit(&H0, msg, &H100, Fd)
             Td._TDSMssgBuild(mid, &H0, msg, &H0, 2, wlv)
-            ' E_BUSY equals &H10, the ASCII item code used here. Changing that constant changes
-            ' these two items.
-            Td._TDSMssgBuild(mid, &H0, msg, E_BUSY, 6, "EQUIP1")
-            Td._TDSMssgBuild(mid, &H0, msg, E_BUSY, 6, "11.111")
+            Td._TDSMssgBuild(mid, &H0, msg, &H10, 6, "EQUIP1")
+            Td._TDSMssgBuild(mid, &H0, msg, &H10, 6, "11.111")
             ml = Td._TDSMssgEnd(mid, &H0, msg)
         Else
             Td._TDSMDMssgInit(Md, 0, msg, 256, "S1F2_E")
@@ -685,7 +682,7 @@ Class VBIo
                     u1Val = u1Val + 1
                 End If
             Next
-            u1a(i) = CByte(&H0)
+            u1a(i) = 0
 
             Dim mid As Integer
             mid = Td._TDSMssgInit(&H0, msg, &H1000, Fd)
@@ -728,14 +725,14 @@ Class VBIo
                 flg = (flg Or &H2000)
             End If
             If FuncType = 0 Then
-                ret = Td._TDSCommSend(Fd, flg, CInt(&HFFFFFFFF), s, 0, _
+                ret = Td._TDSCommSend(Fd, flg, -1, s, 0, _
                                       msg, ml, hd)
             Else
-                ret = Td._TDSUDrvSend(Fd, flg, CInt(&HFFFFFFFF), s, 0, _
+                ret = Td._TDSUDrvSend(Fd, flg, -1, s, 0, _
                                       msg, ml, hd)
             End If
         End If
-        DispData(2, hd, CInt(&HFFFFFFFF), s, ret, _
+        DispData(2, hd, -1, s, ret, _
                  msg, ml, ret)
         Return ret
     End Function
@@ -833,10 +830,9 @@ Class VBIo
 
         sno += 1
 
-        ' sno counts calls, so the shape varies. ifactory is 1 or 2 and iRenzoku is 1..10.
-        ' Example: sno=3 gives 2 groups of 4. VB names are case-insensitive, so iFactory below is
-        ' this variable.
-        Dim ifactory As Integer = sno Mod 2 + 1
+        ' sno counts calls, so the shape varies. iFactory is 1 or 2 and iRenzoku is 1..10.
+        ' Example: sno=3 gives 2 groups of 4.
+        Dim iFactory As Integer = sno Mod 2 + 1
         Dim iRenzoku As Integer = sno Mod 10 + 1
         Dim SubstrateId As String
         Dim niFac, niReZ As Integer
@@ -917,14 +913,14 @@ Class VBIo
                 flg = (flg Or &H2000)
             End If
             If FuncType = 0 Then
-                ret = Td._TDSCommSend(Fd, flg, CInt(&HFFFFFFFF), s, 0, _
+                ret = Td._TDSCommSend(Fd, flg, -1, s, 0, _
                     msg, ml, hd)
             Else
-                ret = Td._TDSUDrvSend(Fd, flg, CInt(&HFFFFFFFF), s, 0, _
+                ret = Td._TDSUDrvSend(Fd, flg, -1, s, 0, _
                     msg, ml, hd)
             End If
         End If
-        DispData(2, hd, CInt(&HFFFFFFFF), s, ret, _
+        DispData(2, hd, -1, s, ret, _
             msg, ml, ret)
         Return ret
 
@@ -1035,14 +1031,14 @@ Class VBIo
             End If
 
             If FuncType = 0 Then
-                ret = Td._TDSCommSend(Fd, flg, CInt(&HFFFFFFFF), s, 0, _
+                ret = Td._TDSCommSend(Fd, flg, -1, s, 0, _
                     msg, ml, hd)
             Else
-                ret = Td._TDSUDrvSend(Fd, flg, CInt(&HFFFFFFFF), s, 0, _
+                ret = Td._TDSUDrvSend(Fd, flg, -1, s, 0, _
                     msg, ml, hd)
             End If
         End If
-        DispData(2, hd, CInt(&HFFFFFFFF), s, ret, _
+        DispData(2, hd, -1, s, ret, _
             msg, ml, ret)
 
         Return ret
@@ -1250,7 +1246,6 @@ Class VBIo
         Console.WriteLine("#of Bit ={0}", nBit)
 
         Dim optdefaultval As Integer
-        Dim opionval As String
 
 
         ' The default option is built from the constants. With the values above it is &H802D: bits
@@ -1334,8 +1329,7 @@ Class VBIo
             SendSleep = Convert.ToInt32(argv(3))
         End If
 
-        opionval = String.Format("0x{0,0:x2},{1}", optdefaultval, optdefaultval)
-        Console.WriteLine("option      ={0}", opionval)
+        Console.WriteLine("option      =0x{0,0:x2},{1}", optdefaultval, optdefaultval)
 
         Console.WriteLine("FuncType    ={0}", FuncType)
         Console.WriteLine("HeaderBO    ={0}", HeaderBO)
@@ -1402,7 +1396,6 @@ Class VBIo
         Dim msg As Byte() = New Byte(4096) {}
         Dim ret As Integer
         Dim req As Integer
-        Dim SList As Integer
         Dim sflg As Integer
         Dim recvHeadBO As Integer
         Dim did As Integer
@@ -1667,9 +1660,9 @@ Quit:
         ' Close runs only for a positive Fd, and any other value is printed as the error.
         If Fd > 0 Then
             If FuncType = 0 Then
-                Td._TDSCommClose(Fd, SList)
+                Td._TDSCommClose(Fd, 0)
             Else
-                Td._TDSUDrvClose(Fd, SList)
+                Td._TDSUDrvClose(Fd, 0)
             End If
         Else
             Console.WriteLine("(H) Error ({0})", Fd)
@@ -1689,10 +1682,8 @@ Quit:
         Dim msg As Byte() = New Byte(4096) {}
         Dim ret As Integer
         Dim req As Integer
-        Dim SList As Integer
         Dim sflg As Integer
         Dim recvHeadBO As Integer
-        Dim xunit As Boolean
         Dim did As Integer
         Dim sf As Integer
         Dim xid As Integer
@@ -1737,9 +1728,7 @@ Quit:
 
         ' The explicit connect (&H100) and select request (&H200) are sent only with the Comm
         ' functions. The UDrv path goes straight to the menu.
-        xunit = (FuncType = 0)
-
-        If xunit Then
+        If FuncType = 0 Then
             ret = Td._TDSCommSend(Fd, &H100, &H0, &H0, &H0, _
                                   msg, &H0, rrbuf)
             If ret < 0 Then
@@ -1965,9 +1954,9 @@ Quit:
         Break = 1
         If Fd > 0 Then
             If FuncType = 0 Then
-                Td._TDSCommClose(Fd, SList)
+                Td._TDSCommClose(Fd, 0)
             Else
-                Td._TDSUDrvClose(Fd, SList)
+                Td._TDSUDrvClose(Fd, 0)
             End If
         Else
             Console.WriteLine("(E) Error ({0})", Fd)

@@ -118,7 +118,7 @@ namespace TDCSSTest
             else      sprintf(bin,"0x%04x", did);
             sprintf(bx, "S%dF%d", (sf&0x7f00)>>8, sf&0xff);
         /* Header display */
-            e("[%s]  Dev=%-6s  %-8s  %s%s  XId=0x%04x.%04x  Len=%4d  Head=0x%02x,%02x,%02x,%02x,%02x,%02x,%02x,%02x,%02x,%02x\n",
+            printf("[%s]  Dev=%-6s  %-8s  %s%s  XId=0x%04x.%04x  Len=%4d  Head=0x%02x,%02x,%02x,%02x,%02x,%02x,%02x,%02x,%02x,%02x\n",
                 f[tp], bin, bx, s2, s3,
                 (xid>>16)&0xffff, (xid)&0xffff, len,
                 hd[0],hd[1],hd[2],hd[3],hd[4],hd[5],hd[6],hd[7],hd[8],hd[9]);
@@ -136,7 +136,7 @@ namespace TDCSSTest
                 }
                 co=TDS._MssgFind(bo, msg, len, Fd, hd, out s4);
                 if(co>0) {
-                    if(s4!="") e("[%s]\n",s4);
+                    if(s4!="") printf("[%s]\n",s4);
                     bx0 = 0;
                     /* Format using MssgNextL() */
                     for(;;) {
@@ -145,7 +145,7 @@ namespace TDCSSTest
                                 rc = TDS._MssgNext(co, 0, msg, out wno, out sz, out dic, (void*)pbc, XMSGSIZE, out s4);
                                 bn = wno &0x3f;
                                 if(rc<0) break;
-                                e("%03o:%d*%3d:", bn, sz, dic);
+                                printf("%03o:%d*%3d:", bn, sz, dic);
                                 if((m = sz*dic)>256) m = 256;
                                 switch(bn) {
                                     case (0  ):  System.Console.WriteLine("L [{0,2:d}]", dic);       break;
@@ -173,16 +173,16 @@ namespace TDCSSTest
                             bn = wno&0x3f;
                             if(rc<0) break;
                             if((al&0x0070)>0x0010) {
-                                for(bi=bx0; bi>rc; bi--) e("%*s>\n",bi*2,"");
+                                for(bi=bx0; bi>rc; bi--) printf("%*s>\n",bi*2,"");
                             }
                             bx0 = rc;
-                            e("  %s\n",s);
-                            if((al&0x0070)>0x0010 && bn==0 && dic==0) e("%*s>\n",(bx0+1)*2,"");
+                            printf("  %s\n",s);
+                            if((al&0x0070)>0x0010 && bn==0 && dic==0) printf("%*s>\n",(bx0+1)*2,"");
                         }
                     }
                     if(MssgUseNextL!=0) {
                         if((al&0x0070)>0x0010) {
-                            for(bi=bx0; bi>0; bi--) e("%*s>\n",bi*2,"");
+                            for(bi=bx0; bi>0; bi--) printf("%*s>\n",bi*2,"");
                         }
                     }
             /* Release MssgXXX */
@@ -193,71 +193,71 @@ namespace TDCSSTest
                     sf &= 0x7fff;
                     rc = TDS._MDMssgFind(Md, 0, msg, len, sf, out s5);
                     if(rc>0) {
-                        e("Message Definition Name = '%s'\n",s5);
+                        printf("Message Definition Name = '%s'\n",s5);
                         if(sf==0x115) {
                             nn = TDS._MDMssgNext(Md, 0, msg, "VB", 0, ref bc);
                             if(nn>=0) {
-                                e("VB          [%2d]=0x",nn);
-                                for(i=0; i<nn; i++) e("%02x ",bc[i]);
+                                printf("VB          [%2d]=0x",nn);
+                                for(i=0; i<nn; i++) printf("%02x ",bc[i]);
                                 printf("\n");
                             }
                             nn = TDS._MDMssgNext(Md, 0, msg, "MDLN", 0, out s6);
                             if(nn>=0) {
-                                e("MDLN        [%2d]='%s'\n", nn, s6);
+                                printf("MDLN        [%2d]='%s'\n", nn, s6);
                             }
                             nn = TDS._MDMssgNext(Md, 0, msg, "SOFTREV", 0, out s6);
                             if(nn>=0) {
-                                e("SOFTREV     [%2d]='%s'\n", nn, s6);
+                                printf("SOFTREV     [%2d]='%s'\n", nn, s6);
                             }
                             nn = TDS._MDMssgNext(Md, 0, msg, "VI4", 0, ref sec);
                             if(nn>=0) {
-                                e("VI4         [%2d]=", nn);
-                                for(i=0; i<nn; i++) e("%d ",sec[i]);
+                                printf("VI4         [%2d]=", nn);
+                                for(i=0; i<nn; i++) printf("%d ",sec[i]);
                                 printf("\n");
                             }
                             nn = TDS._MDMssgNext(Md, 0, msg, "VF4", 0, ref flc);
                             if(nn>=0) {
-                                e("VF4         [%2d]=", nn);
-                                for(i=0; i<nn; i++) e("%le ", (double)flc[i]);
+                                printf("VF4         [%2d]=", nn);
+                                for(i=0; i<nn; i++) printf("%le ", (double)flc[i]);
                                 printf("\n");
                             }
                         } else if(sf==0x116) {
                             nn = TDS._MDMssgNext(Md, 0, msg, "VT", 0, ref bc);
                             if(nn>=0) {
-                                e("VT          [%2d]=0x",nn);
-                                for(i=0; i<nn; i++) e("%02x ",bc[i]);
+                                printf("VT          [%2d]=0x",nn);
+                                for(i=0; i<nn; i++) printf("%02x ",bc[i]);
                                 printf("\n");
                             }
                             nn = TDS._MDMssgNext(Md, 0, msg, "COMMENT", 0, out s6);
                             if(nn>=0) {
-                                e("COMMENT     [%2d]='%s'\n", nn, s6);
+                                printf("COMMENT     [%2d]='%s'\n", nn, s6);
                             }
                             nn = TDS._MDMssgNext(Md, 0, msg, "AU8", 0, ref ulc);
                             if(nn>=0) {
-                                e("AU8         [%2d]=", nn);
-                                for(i=0; i<nn; i++) e("%llu ",ulc[i]);
+                                printf("AU8         [%2d]=", nn);
+                                for(i=0; i<nn; i++) printf("%llu ",ulc[i]);
                                 printf("\n");
                             }
                             nn = TDS._MDMssgNext(Md, 0, msg, "VF8", 0, ref dlc);
                             if(nn>=0) {
-                                e("VF8         [%2d]=", nn);
-                                for(i=0; i<nn; i++) e("%le ", dlc[i]);
+                                printf("VF8         [%2d]=", nn);
+                                for(i=0; i<nn; i++) printf("%le ", dlc[i]);
                                 printf("\n");
                             }
                         } else if(sf==0x231) {
                             if(TDS._MDMssgNext(Md, 0, msg, "NOI1", 0, ref sec)>0) {
-                                e("NOI1        [%2d]\n",nn = sec[0]);
+                                printf("NOI1        [%2d]\n",nn = sec[0]);
                                 for(i=0; i<nn; i++) {
                                     sprintf(bout, "NOI2:%d", i + 1);
                                     s4 = Encoding.ASCII.GetString(bout);
                                     if(TDS._MDMssgNext(Md, 0, msg, s4, 0, ref sec)>0) {
-                                        e("%-12s[%2d]\n",s4,v=sec[0]);
+                                        printf("%-12s[%2d]\n",s4,v=sec[0]);
                                         for(m=0; m<v; m++) {
                                             sprintf(bout, "WAFERID:%d:%d", i + 1, m + 1);
                                             s4 = Encoding.ASCII.GetString(bout);
                                             nn = TDS._MDMssgNext(Md, 0, msg, s4, 0, out s5);
                                             if(nn >= 0) {
-                                                e("%-12s[%2d]='%s'\n", s4, nn, s5);
+                                                printf("%-12s[%2d]='%s'\n", s4, nn, s5);
                                             }
                                         }
                                     }
@@ -266,8 +266,8 @@ namespace TDCSSTest
                         } else if(sf==0x60b) {
                             nn = TDS._MDMssgNext(Md, 0, msg, "DATAID", 0, ref sic);
                             if(nn>=0) {
-                                e("DATAIDB     [%2d]=", nn);
-                                for(i=0; i<nn; i++) e("%hu ",sic[i]);
+                                printf("DATAIDB     [%2d]=", nn);
+                                for(i=0; i<nn; i++) printf("%hu ",sic[i]);
                                 printf("\n");
                             }
                         }
@@ -290,7 +290,7 @@ namespace TDCSSTest
                     dt = 1;
                     /* Error display */
                     if((rtn<-(E_NOTCONNECT)||-(E_ILLBLOCK)<rtn)&&rtn!=-(E_NODATA)) {
-                        e("ERROR  [%d]",rtn);
+                        printf("ERROR  [%d]",rtn);
                         if(rtn==-(ENODEV)) {
                             printf(" : No such device ID\n");
                             len = dt = 0;
@@ -301,7 +301,7 @@ namespace TDCSSTest
                     } else {
                         if(FuncType==0) rc = TDS._CommStatus(Fd, 0);
                         else            rc = TDS._UDrvStatus(Fd, 0);
-                        e("STATUS = %d,%d : ", -rtn, rc);
+                        printf("STATUS = %d,%d : ", -rtn, rc);
                         switch(-rtn) {
                             case (951):     printf("No data\n");   break;
                             case (980):     printf("Illegal block#\n"); break;
@@ -315,10 +315,10 @@ namespace TDCSSTest
                             case (988):     printf("T8 Timeout occur\n"); break;
                             case (989):     printf("Retry over\n"); break;
                             case (991):     printf("Connected\n"); break;
-                            case (992):     e("Selected   (0x%04x)\n", did); break;
-                            case (997):     e("Rejected XId=0x%04x\n", xid); break;
-                            case (998):     e("Deselected (0x%04x)\n", did); break;
-                            case (996):     e("Separated  (0x%04x)\n", did); break;
+                            case (992):     printf("Selected   (0x%04x)\n", did); break;
+                            case (997):     printf("Rejected XId=0x%04x\n", xid); break;
+                            case (998):     printf("Deselected (0x%04x)\n", did); break;
+                            case (996):     printf("Separated  (0x%04x)\n", did); break;
                             case (999):     printf("Not connected\n"); break;
                             default:        printf("\n"); break;
                         }
@@ -764,7 +764,7 @@ namespace TDCSSTest
                     data = xmsg;
                     rc=TDS._MDMssgAutoRes(Md,0,xhd,ref data,rtn,1024*1024,out s1,out s2,out dsf1);
                     if(rc>=0) {
-                        e("RECV %s ..  Auto respond %s [S%dF%d]\n", s1, s2, dsf1/256, dsf1&0xff);
+                        printf("RECV %s ..  Auto respond %s [S%dF%d]\n", s1, s2, dsf1/256, dsf1&0xff);
                         wh = 0;
                         if(HeaderBO!=0) wh = 0x2000;
                         if(FuncType==0) rtn=TDS._CommSend(Fd, wh, did1, dsf1, xid, data, rc, ref rb);
@@ -772,7 +772,7 @@ namespace TDCSSTest
                         DispData(2, rb, did1, dsf1, xid, data, rc, rtn);
                     } else {
                         if(rc!=-930 && rc!=-931) {
-                            e("RECV Auto response error (%d)\n", rc);
+                            printf("RECV Auto response error (%d)\n", rc);
                         }
                     }
                 }
@@ -811,10 +811,10 @@ namespace TDCSSTest
             string s, s1, s2, s3, s4, s5;
 
             rc = TDS._GetVersion(out s, out s1, out s2, out s3, out s4, out s5);
-            e("Version = %-20s %-20s\n", s, s1);
-            e("Date    = %-20s %-20s\n", s2, s3);
-            e("Compile = %-20s %-20s\n", s4, s5);
-            e("#of Bit = %d\n", rc);
+            printf("Version = %-20s %-20s\n", s, s1);
+            printf("Date    = %-20s %-20s\n", s2, s3);
+            printf("Compile = %-20s %-20s\n", s4, s5);
+            printf("#of Bit = %d\n", rc);
 
             if(FuncType !=0) flg |= 1;
             if(HeaderBO !=0) flg |= 2;
@@ -842,16 +842,16 @@ namespace TDCSSTest
             if(argv.Length>2) SendWait = Convert.ToInt32(argv[2]);
             if(argv.Length>3) SendSleep = Convert.ToInt32(argv[3]);
 
-            e("option      =0x%02x,%d\n", flg, flg);
-            e("FuncType    =%d\n", FuncType);
-            e("HeaderBO    =%d\n", HeaderBO);
-            e("MssgDispType=0x%02x\n", MssgDispType);
-            e("MssgUseNextL=%d\n", MssgUseNextL);
-            e("MssgUseFile =0x%02x\n", MssgUseFile);
-            e("UseRecvThrd =%d\n", UseRecvThrd);
-            e("SyncStatus  =%d\n", SyncStatus);
-            e("SendWait    =%d\n", SendWait);
-            e("SendSleep   =%d\n", SendSleep);
+            printf("option      =0x%02x,%d\n", flg, flg);
+            printf("FuncType    =%d\n", FuncType);
+            printf("HeaderBO    =%d\n", HeaderBO);
+            printf("MssgDispType=0x%02x\n", MssgDispType);
+            printf("MssgUseNextL=%d\n", MssgUseNextL);
+            printf("MssgUseFile =0x%02x\n", MssgUseFile);
+            printf("UseRecvThrd =%d\n", UseRecvThrd);
+            printf("SyncStatus  =%d\n", SyncStatus);
+            printf("SendWait    =%d\n", SendWait);
+            printf("SendSleep   =%d\n", SendSleep);
 
             if(argv.Length<1 || argv[0]!="h" && argv[0]!="e") {
                 printf("\nUsage: CSIo {h|e} [option [send_wait [send_sleep]]]\n");
@@ -872,8 +872,8 @@ namespace TDCSSTest
                 printf("   |                     =0: No                        1: Yes\n");
                 printf("   +-------------------- Synchronize connection status\n");
                 printf("                         =0: No                        1: Yes\n");
-                e("  send_wait   : Message sending interval     (%5dms)\n", SendWait);
-                e("  send_sleep  : Wait time                    (%5dms)\n", SendSleep);
+                printf("  send_wait   : Message sending interval     (%5dms)\n", SendWait);
+                printf("  send_sleep  : Wait time                    (%5dms)\n", SendSleep);
                 printf("\n");
             } else {
                 if(argv[0]=="h")    Host();
@@ -897,10 +897,10 @@ namespace TDCSSTest
             Thread thread;
 
             if(FuncType==0) Fd = TDS._CommOpen(r2, PARAMFILE, "HOST");
-            else            Fd = TDS._UDrvOpen((int)(r2), PARAMFILE, "HOST",(int)UDRV_MASK);
+            else            Fd = TDS._UDrvOpen(r2, PARAMFILE, "HOST",(int)UDRV_MASK);
             if(Fd<0) { }
             else {
-                e("(H) Opened (%d)\n", Fd);
+                printf("(H) Opened (%d)\n", Fd);
                 if((MssgUseFile&128)!=0)
                     Md = TDS._MDMssgInitialize(16384, Fd, "");
                 if(UseRecvThrd!=0) {
@@ -966,7 +966,7 @@ namespace TDCSSTest
                             else            c=TDS._UDrvStatus(Fd,0);
                             if(c==3) {
                                 if((rc=SendS2F49())<0) {
-                                    e("(H) Send error (%d)\n", rc); 
+                                    printf("(H) Send error (%d)\n", rc); 
                                     Thread.Sleep(ERROR_SLEEP);
                                 }
                                 if(xx%SEND_NO==0) Thread.Sleep(SendSleep);
@@ -992,7 +992,7 @@ namespace TDCSSTest
                                         exc++;
                                         if((j2=k)!=0) k++;
                                         if((num=werr[1])==0) num = 1;
-                                        e("  %3d %3d:%8d:%8d:%5d%5d:%5d%5d%5d%5d%5d%5d%5d:%8dms (%8.1fms)\n",
+                                        printf("  %3d %3d:%8d:%8d:%5d%5d:%5d%5d%5d%5d%5d%5d%5d:%8dms (%8.1fms)\n",
                                         j, j2, werr[0], werr[1], werr[2], werr[3],
                                         werr[4], werr[5], werr[6], werr[7], werr[8],
                                         werr[9], werr[10], werr[14], (double)werr[14]/(double)num);
@@ -1007,7 +1007,7 @@ namespace TDCSSTest
                         rc=0;
                     }
                     if(rc<-999 || -900<rc && rc<0) {
-                        e("(H) I/O Error (%d)\n", rc);
+                        printf("(H) I/O Error (%d)\n", rc);
                     }
                 }
             }
@@ -1016,7 +1016,7 @@ namespace TDCSSTest
             if(Fd>0) {
                 if(FuncType==0) TDS._CommClose(Fd,0);
                 else            TDS._UDrvClose(Fd,0);
-            } else e("(H) Error (%d)\n",Fd);
+            } else printf("(H) Error (%d)\n",Fd);
             
             if(Md>0) TDS._MDMssgTerminate(Md,0);
         }
@@ -1037,10 +1037,10 @@ namespace TDCSSTest
             Thread thread;
 
             if(FuncType==0) Fd = TDS._CommOpen(r2, PARAMFILE, "EQUIP");
-            else            Fd = TDS._UDrvOpen((int)(r2), PARAMFILE, "EQUIP",(int)UDRV_MASK);
+            else            Fd = TDS._UDrvOpen(r2, PARAMFILE, "EQUIP",(int)UDRV_MASK);
             if(Fd<0) { }
             else {
-                e("(E) Opened (%d)\n", Fd);
+                printf("(E) Opened (%d)\n", Fd);
                 if((MssgUseFile&128)!=0)
                     Md = TDS._MDMssgInitialize(16384, Fd, "");
                 if(UseRecvThrd!=0) {
@@ -1115,7 +1115,7 @@ namespace TDCSSTest
                             else            c=TDS._UDrvStatus(Fd,0);
                             if(c==3) {
                                 if((rc=SendS6F11())<0) {
-                                    e("(E) Send error (%d)\n", rc); 
+                                    printf("(E) Send error (%d)\n", rc); 
                                     Thread.Sleep(ERROR_SLEEP);
                                 }
                                 if(xx%SEND_NO==0) Thread.Sleep(SendSleep);
@@ -1141,7 +1141,7 @@ namespace TDCSSTest
                                         exc++;
                                         if((j2=k)!=0) k++;
                                         if((num=werr[1])==0) num = 1;
-                                        e("  %3d %3d:%8d:%8d:%5d%5d:%5d%5d%5d%5d%5d%5d%5d:%8dms (%8.1fms)\n",
+                                        printf("  %3d %3d:%8d:%8d:%5d%5d:%5d%5d%5d%5d%5d%5d%5d:%8dms (%8.1fms)\n",
                                         j, j2, werr[0], werr[1], werr[2], werr[3],
                                         werr[4], werr[5], werr[6], werr[7], werr[8],
                                         werr[9], werr[10], werr[14], (double)werr[14]/(double)num);
@@ -1156,7 +1156,7 @@ namespace TDCSSTest
                         rc=0;
                     }
                     if(rc<-999 || -900<rc && rc<0) {
-                        e("(E) I/O Error (%d)\n", rc);
+                        printf("(E) I/O Error (%d)\n", rc);
                     }
                 }
                 if(SECS_MODE!=0) {
@@ -1175,7 +1175,7 @@ namespace TDCSSTest
             if(Fd>0) {
                 if(FuncType==0) TDS._CommClose(Fd,0);
                 else            TDS._UDrvClose(Fd,0);
-            } else e("(E) Error (%d)\n",Fd);
+            } else printf("(E) Error (%d)\n",Fd);
             
             if(Md>0) TDS._MDMssgTerminate(Md,0);
         }

@@ -9,7 +9,7 @@ namespace TDCSSTest
         /***********************************************************************/
         /*          printf and sprintf as C has them (Internal function)       */
         /***********************************************************************/
-        static void e(string form, params object[] args)
+        static void printf(string form, params object[] args)
         {
             System.Console.Write(Format(form, args));
         }

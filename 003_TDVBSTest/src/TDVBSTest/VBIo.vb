@@ -44,10 +44,6 @@ Class VBIo
     Const E_ILLBLOCK = 980            'Illegal block#
     Const E_NODATA = 951              'No data
 
-    ''' <summary>
-    ''' Shifting SECS_MODE gives the format codes used in the builds: &lt;&lt; 3 is 8 (B), &lt;&lt;
-    ''' 4 is 16 (A) and &lt;&lt; 5 is 32 (F8), matching how the display switch decodes them.
-    ''' </summary>
     Const SECS_MODE = 1
 
     'Bit pattern to use for parameters of _TDSUDrvOpen() function
@@ -592,8 +588,7 @@ Class VBIo
     End Function
 
     ''' <summary>
-    ''' Equipment-side reply to S1F1: a list of two 6-character ASCII items, using format SECS_MODE
-    ''' &lt;&lt; 4 = 16.
+    ''' Equipment-side reply to S1F1: a list of two 6-character ASCII items, format 16.
     ''' </summary>
     Private Shared Function SendS1F2E(ByVal did As Integer, ByVal xid As Integer) As Integer
         Dim rhd(12) As Byte
@@ -608,8 +603,8 @@ Class VBIo
         If ((MssgUseFile And &H80) = 0) Then
             h = Td._TDSMssgInit(0, rmsg, 256, Fd)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 2, value)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 6, "EQUIP1")
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 6, "11.111")
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 6, "EQUIP1")
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 6, "11.111")
             rlen = Td._TDSMssgEnd(h, 0, rmsg)
         Else
             Td._TDSMDMssgInit(Md, 0, rmsg, 256, "S1F2_E")
@@ -680,10 +675,10 @@ Class VBIo
             h = Td._TDSMssgInit(0, rmsg, 4096, Fd)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 5, ascii)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 2, ascii)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 3, 2, ascii)
+            Td._TDSMssgBuild(h, 0, rmsg, 8, 2, ascii)
             Td._TDSMssgBuild(h, 0, rmsg, 9, 2, ascii2)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 3, ascii)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 6, asc2)
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 6, asc2)
             Td._TDSMssgBuild(h, 0, rmsg, 17, 0, jis8)
             Td._TDSMssgBuild(h, 0, rmsg, 18, 0, kanji)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 9, ascii)
@@ -698,10 +693,10 @@ Class VBIo
             Td._TDSMssgBuild(h, 0, rmsg, 40, 8, i8x)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 2, ascii)
             Td._TDSMssgBuild(h, 0, rmsg, 36, 2, f4)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 5, 2, f8)
+            Td._TDSMssgBuild(h, 0, rmsg, 32, 2, f8)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 3, ascii)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 300, hare)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 3, 300, hare)
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 300, hare)
+            Td._TDSMssgBuild(h, 0, rmsg, 8, 300, hare)
             ' 150 U2 elements take the same 300 bytes.
             Td._TDSMssgBuild(h, 0, rmsg, 42, 150, hare)
             rlen = Td._TDSMssgEnd(h, 0, rmsg)
@@ -760,10 +755,10 @@ Class VBIo
             h = Td._TDSMssgInit(0, rmsg, 4096, Fd)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 4, ascii)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 2, ascii)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 3, 2, ascii)
+            Td._TDSMssgBuild(h, 0, rmsg, 8, 2, ascii)
             Td._TDSMssgBuild(h, 0, rmsg, 9, 2, ascii2)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 3, ascii)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 6, asc2)
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 6, asc2)
             Td._TDSMssgBuild(h, 0, rmsg, 17, 0, jis8)
             Td._TDSMssgBuild(h, 0, rmsg, 18, 0, kanji)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 9, ascii)
@@ -778,7 +773,7 @@ Class VBIo
             Td._TDSMssgBuild(h, 0, rmsg, 40, 8, i8x)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 2, ascii)
             Td._TDSMssgBuild(h, 0, rmsg, 36, 2, f4)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 5, 2, f8)
+            Td._TDSMssgBuild(h, 0, rmsg, 32, 2, f8)
             rlen = Td._TDSMssgEnd(h, 0, rmsg)
         Else
             Td._TDSMDMssgInit(Md, 0, rmsg, 4096, "S1F22_HE")
@@ -836,23 +831,23 @@ Class VBIo
             ' L[wafs] of L[2]{A[20] wafer, A[16] PPID}}}.
             Td._TDSMssgBuild(h, 0, rmsg, 0, 3, kk)
             kk(0) = 0
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 3, 1, kk)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 0, "LOAD")
+            Td._TDSMssgBuild(h, 0, rmsg, 8, 1, kk)
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 0, "LOAD")
             Td._TDSMssgBuild(h, 0, rmsg, 0, 4, kk)
             kk(0) = 1
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 3, 1, kk)
+            Td._TDSMssgBuild(h, 0, rmsg, 8, 1, kk)
             kk(0) = 0
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 3, 1, kk)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 20, name)
+            Td._TDSMssgBuild(h, 0, rmsg, 8, 1, kk)
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 20, name)
             Td._TDSMssgBuild(h, 0, rmsg, 0, lots, kk)
             For ii = 1 To lots
                 Td._TDSMssgBuild(h, 0, rmsg, 0, wafs, kk)
                 For lot = 1 To wafs
                     Td._TDSMssgBuild(h, 0, rmsg, 0, 2, kk)
                     name = String.Format("WAFER({0,0:d4}-{1,0:d1}-{2,0:d2})", lotid, ii, lot)
-                    Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 20, name)
+                    Td._TDSMssgBuild(h, 0, rmsg, 16, 20, name)
                     name = String.Format("PPID ({0,0:d4}-{1,0:d1}-{2,0:d2})", lotid, ii, lot)
-                    Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 16, name)
+                    Td._TDSMssgBuild(h, 0, rmsg, 16, 16, name)
                 Next
             Next
             rlen = Td._TDSMssgEnd(h, 0, rmsg)
@@ -917,10 +912,10 @@ Class VBIo
             h = Td._TDSMssgInit(0, rmsg, 256, Fd)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 2, kk)
             kk(0) = 0
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 3, 1, kk)
+            Td._TDSMssgBuild(h, 0, rmsg, 8, 1, kk)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 2, kk)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 16, "PPID")
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 20, name)
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 16, "PPID")
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 20, name)
             rlen = Td._TDSMssgEnd(h, 0, rmsg)
         Else
             Td._TDSMDMssgInit(Md, 0, rmsg, 256, "S2F50_E")
@@ -975,12 +970,12 @@ Class VBIo
             Td._TDSMssgBuild(h, 0, rmsg, 0, 3, value2)
             value3(0) = CUShort(id)
             Td._TDSMssgBuild(h, 0, rmsg, 42, 1, value3)
-            value3(0) = SECS_MODE << 3
+            value3(0) = 8
             Td._TDSMssgBuild(h, 0, rmsg, 42, 1, value3)
             Td._TDSMssgBuild(h, 0, rmsg, 0, 3, value2)
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 16, "DATA1")
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 16, "DATA2")
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 4, 14, "YYYYMMDDhhmmss")
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 16, "DATA1")
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 16, "DATA2")
+            Td._TDSMssgBuild(h, 0, rmsg, 16, 14, "YYYYMMDDhhmmss")
             rlen = Td._TDSMssgEnd(h, 0, rmsg)
         Else
             Td._TDSMDMssgInit(Md, 0, rmsg, 256, "S6F11_E0")
@@ -1028,7 +1023,7 @@ Class VBIo
         If ((MssgUseFile And &H80) = 0) Then
             h = Td._TDSMssgInit(0, rmsg, 256, Fd)
             value(0) = 0
-            Td._TDSMssgBuild(h, 0, rmsg, SECS_MODE << 3, 1, value)
+            Td._TDSMssgBuild(h, 0, rmsg, 8, 1, value)
             rlen = Td._TDSMssgEnd(h, 0, rmsg)
         Else
             Td._TDSMDMssgInit(Md, 0, rmsg, 256, "S6F12_H")

@@ -142,7 +142,7 @@ Class VBIo
         Dim mid As Integer
         Dim wstrDevID As String
         Dim wstrMssgID As String
-        Dim wlenMssgName As Integer
+        Dim rc As Integer
 
         mid = 0
         wstrRBit = " "
@@ -207,14 +207,14 @@ Class VBIo
 
                     If MssgUseNextL = 0 Then
                         foot = ""
-                        wlenMssgName = Td._TDSMssgNext(mid, 0, msg, Lv, Dp, Lk, u1, &H100, foot)
+                        rc = Td._TDSMssgNext(mid, 0, msg, Lv, Dp, Lk, u1, &H100, foot)
 
                         ' Lv keeps only the six-bit SECS-II format code. The Case values below are
                         ' those codes: &H10 ASCII, &H1C I4, &H2A U2, and so on.
                         Lv = (Lv And &H3F)
                         ' A negative return ends the item walk. That includes the normal end of
                         ' the message.
-                        If wlenMssgName < 0 Then
+                        If rc < 0 Then
                             Exit While
                         End If
                         Console.Write("0x{0:x2}:{1}*{2,3:d}:", Lv, Dp, Lk)
@@ -268,10 +268,10 @@ Class VBIo
 
                     Else
                         wfoot = ""
-                        wlenMssgName = Td._TDSMssgNextL(mid, flg, msg, Lv, Lk, wfoot)
+                        rc = Td._TDSMssgNextL(mid, flg, msg, Lv, Lk, wfoot)
 
                         Lv = (Lv And &H3F)
-                        If wlenMssgName < 0 Then
+                        If rc < 0 Then
                             Exit While
                         End If
 
@@ -279,12 +279,12 @@ Class VBIo
                         ' then greater than 16, so closing ">" lines are printed only in that
                         ' format.
                         If (flg And &H70) > &H10 Then
-                            DispSECSMssgRightParentheses(wmd, wlenMssgName)
+                            DispSECSMssgRightParentheses(wmd, rc)
                         End If
 
                         ' wmd keeps the nesting level of the previous item. The call above closes
                         ' the lists between that level and the new one before the new item prints.
-                        wmd = wlenMssgName
+                        wmd = rc
                         Console.WriteLine("  {0}", wfoot)
 
                         ' An empty list (format 0, length 0) is closed at once, one level deeper
@@ -312,7 +312,7 @@ Class VBIo
             If (MssgUseFile And &H80) <> 0 And MssgUseNextL = 0 Then
 
                 Dim nDBId As Integer
-                Dim osfId As Integer
+                Dim noi1 As Integer
                 ' The W bit is cleared so that sf compares against plain stream/function values:
                 ' &H115 S1F21, &H116 S1F22, &H231 S2F49, &H60B S6F11.
                 sf = sf And &H7FFF
@@ -404,10 +404,10 @@ Class VBIo
                         ' SendS2F49 builds in definition-file mode. A renamed field simply stops
                         ' printing.
                         If Td._TDSMDMssgNext(Md, 0, msg, "NOI1", 0, i4) > 0 Then
-                            osfId = i4(0)
-                            Console.WriteLine("{0,-12:s}[{1,2:d}]", "NOI1", osfId)
+                            noi1 = i4(0)
+                            Console.WriteLine("{0,-12:s}[{1,2:d}]", "NOI1", noi1)
                             foot = ""
-                            For i As Integer = 0 To osfId - 1
+                            For i As Integer = 0 To noi1 - 1
                                 strMdln = String.Format("NOI2:{0}", i + 1)
                                 If Td._TDSMDMssgNext(Md, 0, msg, strMdln, 0, i4) > 0 Then
                                     nDBId = i4(0)
@@ -1046,8 +1046,6 @@ Class VBIo
     End Function
 
     Private Shared Function SendS6F12(ByVal did As Integer, ByVal xid As Integer) As Integer
-        Static uGlsn As Integer = 0
-
         Dim hd As Byte() = New Byte(12) {}
         Dim msg As Byte() = New Byte(256) {}
         Dim wlv As Byte() = New Byte(32) {}
@@ -1095,7 +1093,7 @@ Class VBIo
         Dim msg As Byte() = New Byte(4096) {}
         Dim ret As Integer
         Dim strMdln As String
-        Dim wRC As String
+        Dim wSName As String
         Dim s As Integer
         Dim flg As Integer = 0
 
@@ -1128,10 +1126,10 @@ Class VBIo
                     ' whatever the received length is.
                     System.Array.Copy(xmsg, msg, 4096)
                     strMdln = ""
-                    wRC = ""
+                    wSName = ""
                     s = 0
                     ret = Td._TDSMDMssgAutoRes(Md, 0, xhd, msg, rtn, _
-                                               &H1000, strMdln, wRC, s)
+                                               &H1000, strMdln, wSName, s)
 
                     If ret < 0 Then
                         ' Results -930 and -931 are skipped without a message. All other negative
@@ -1144,8 +1142,7 @@ Class VBIo
 
                         ' The reply's stream is s / 256 and its function is the low byte of s,
                         ' both as given by the auto-response.
-                        Dim wUnS As Integer = CType(s / 256, Integer)
-                        Console.WriteLine("RECV {0} ..  Auto respond {1} [S{2}F{3}]", strMdln, wRC, wUnS, s And &HFF)
+                        Console.WriteLine("RECV {0} ..  Auto respond {1} [S{2}F{3}]", strMdln, wSName, CType(s / 256, Integer), s And &HFF)
                         If HeaderBO <> 0 Then
                             flg = flg Or &H2000
                         End If

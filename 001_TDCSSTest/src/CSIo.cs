@@ -303,23 +303,23 @@ namespace TDCSSTest
                         else            rc = TDS._UDrvStatus(Fd, 0);
                         printf("STATUS = %d,%d : ", -rtn, rc);
                         switch(-rtn) {
-                            case (951):     printf("No data\n");   break;
-                            case (980):     printf("Illegal block#\n"); break;
-                            case (981):     printf("T1 Timeout occur\n"); break;
-                            case (982):     printf("T2 Timeout occur\n"); break;
-                            case (983):     printf("T3 Timeout occur\n"); break;
-                            case (984):     printf("T4 Timeout occur\n"); break;
-                            case (985):     printf("T5 Timeout occur\n"); break;
-                            case (986):     printf("T6 Timeout occur\n"); break;
-                            case (987):     printf("T7 Timeout occur\n"); break;
-                            case (988):     printf("T8 Timeout occur\n"); break;
-                            case (989):     printf("Retry over\n"); break;
-                            case (991):     printf("Connected\n"); break;
-                            case (992):     printf("Selected   (0x%04x)\n", did); break;
-                            case (997):     printf("Rejected XId=0x%04x\n", xid); break;
-                            case (998):     printf("Deselected (0x%04x)\n", did); break;
-                            case (996):     printf("Separated  (0x%04x)\n", did); break;
-                            case (999):     printf("Not connected\n"); break;
+                            case (E_NODATA):     printf("No data\n");   break;
+                            case (E_ILLBLOCK):   printf("Illegal block#\n"); break;
+                            case (E_T1TIMEDOUT): printf("T1 Timeout occur\n"); break;
+                            case (E_T2TIMEDOUT): printf("T2 Timeout occur\n"); break;
+                            case (E_T3TIMEDOUT): printf("T3 Timeout occur\n"); break;
+                            case (E_T4TIMEDOUT): printf("T4 Timeout occur\n"); break;
+                            case (E_T5TIMEDOUT): printf("T5 Timeout occur\n"); break;
+                            case (E_T6TIMEDOUT): printf("T6 Timeout occur\n"); break;
+                            case (E_T7TIMEDOUT): printf("T7 Timeout occur\n"); break;
+                            case (E_T8TIMEDOUT): printf("T8 Timeout occur\n"); break;
+                            case (E_RETRYOVER):  printf("Retry over\n"); break;
+                            case (E_CONNECT):    printf("Connected\n"); break;
+                            case (E_SELECT):     printf("Selected   (0x%04x)\n", did); break;
+                            case (E_REJECT):     printf("Rejected XId=0x%04x\n", xid); break;
+                            case (E_DESELECT):   printf("Deselected (0x%04x)\n", did); break;
+                            case (E_SEPARATE):   printf("Separated  (0x%04x)\n", did); break;
+                            case (E_NOTCONNECT): printf("Not connected\n"); break;
                             default:        printf("\n"); break;
                         }
                     }

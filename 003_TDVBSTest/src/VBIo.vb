@@ -183,11 +183,11 @@ Module VBIoProgram
                     Console.Write("ERROR  [{0}]", rtn)
                     ' For these two errors the header is still printed, but with len forced to 0
                     ' so no body is decoded.
-                    If (rtn = -19) Then
+                    If (rtn = -ENODEV) Then
                         Console.WriteLine(" : No such device ID")
                         len = 0
                         r1 = 0
-                    ElseIf (rtn = -7) Then
+                    ElseIf (rtn = -E2BIG) Then
                         Console.WriteLine(" : Data size to large")
                         len = 0
                         r1 = 0

@@ -443,11 +443,11 @@ Class VBIo
                     Console.Write("ERROR  [{0}]", rtn)
                     ' For -19 and -7 the header is still shown, with len forced to 0 so no body is
                     ' decoded. Every other negative result skips the message display.
-                    If (rtn = -19) Then
+                    If (rtn = -E_NODEV) Then
                         Console.WriteLine(" : No such device ID")
                         len = 0
                         rt = 0
-                    ElseIf (rtn = -7) Then
+                    ElseIf (rtn = -E_2BIG) Then
                         Console.WriteLine(" : Data size to large")
                         len = 0
                         rt = 0
